@@ -511,7 +511,7 @@ Public Class ADuCInterface
         WriteUnsigned(pairList)
     End Sub
 
-    Public Sub WriteInteger(reg As RegClass, dat As Integer)
+    Public Sub WriteInteger(reg As RegClass, dat As Integer) Implements IDutInterface.WriteInteger
         WriteUnsigned(reg, EncodeTwosComp(reg, dat))
     End Sub
 
@@ -597,7 +597,7 @@ Public Class ADuCInterface
     ''' Writes cmd.Value under cmd.Mask, keeping the register's other bits, then waits cmd.Delay
     ''' milliseconds.
     ''' </summary>
-    Public Sub WriteCommand(ByVal reg As RegClass, ByVal cmd As CommandClass)
+    Public Sub WriteCommand(ByVal reg As RegClass, ByVal cmd As CommandClass) Implements IDutInterface.WriteCommand
         Dim regmask, cmdData As UInteger
         If reg Is Nothing Then
             Throw New ArgumentNullException("reg must not be null.")
@@ -664,7 +664,7 @@ Public Class ADuCInterface
         WriteUnsigned(pairList)
     End Sub
 
-    Public Sub WriteUnsigned(ByVal regDat As RegDataU32)
+    Public Sub WriteUnsigned(ByVal regDat As RegDataU32) Implements IDutInterface.WriteUnsigned
         WriteUnsigned(New RegDataU32() {regDat})
     End Sub
     ''' <summary>
@@ -925,6 +925,57 @@ Public Class ADuCInterface
             m_SelectionRoutine.Invoke(m_Selection)
         End If
     End Sub
+
+    ''' <summary>
+    ''' Keeps the low ReadLen bits of data and, where IsTwosComp is set, gives them a sign, as
+    ''' ReadRegWord does. Example for ReadLen 12: 0xFFE gives -2, or 4094 when unsigned.
+    ''' </summary>
+    Private Shared Function DecodeTwosComp(ByVal reg As RegClass, ByVal data As UInt32) As Int64
+        Dim value As Int64 = data And ((1L << reg.ReadLen) - 1)
+        If reg.IsTwosComp And value >= (1L << reg.ReadLen - 1) Then
+            value -= 1L << reg.ReadLen
+        End If
+        Return value
+    End Function
+
+    ''' <summary>
+    ''' The low ReadLen bits of value. Example for ReadLen 16: -2 gives 0xFFFE.
+    ''' </summary>
+    Private Shared Function EncodeTwosComp(ByVal reg As RegClass, ByVal value As Int64) As UInt32
+        Return CUInt(value And ((1L << reg.ReadLen) - 1))
+    End Function
+
+    ''' <summary>
+    ''' Like EncodeTwosComp, but value is first held inside the ReadLen range: -2^(ReadLen-1) to
+    ''' 2^(ReadLen-1)-1 where IsTwosComp is set, 0 to 2^ReadLen-1 otherwise.
+    ''' </summary>
+    Private Shared Function EncodeTwosCompClamped(ByVal reg As RegClass, ByVal value As Int64) As UInt32
+        Dim max As Int64 = (1L << reg.ReadLen) - 1
+        Dim min As Int64 = 0
+        If reg.IsTwosComp Then
+            max = (1L << reg.ReadLen - 1) - 1
+            min = -(1L << reg.ReadLen - 1)
+        End If
+        Return EncodeTwosComp(reg, Math.Min(Math.Max(value, min), max))
+    End Function
+
+    ''' <summary>
+    ''' The IEEE single whose 32 bits are data.
+    ''' </summary>
+    Private Shared Function DecodeFloat(ByVal data As UInt32) As Single
+        Return BitConverter.ToSingle(BitConverter.GetBytes(data), 0)
+    End Function
+
+    Private Shared Function EncodeFloat(ByVal value As Single) As UInt32
+        Return BitConverter.ToUInt32(BitConverter.GetBytes(value), 0)
+    End Function
+
+    ''' <summary>
+    ''' The write of dat to byte index of reg.
+    ''' </summary>
+    Private Shared Function GetAddrDataPair(ByVal reg As RegClass, ByVal index As UInteger, ByVal dat As UInteger) As AddrDataPair
+        Return New AddrDataPair(reg.Address + index, dat And &HFF)
+    End Function
 
 
 #End Region

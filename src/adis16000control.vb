@@ -98,7 +98,7 @@ Public Class adis16000control
         End Set
     End Property
 
-    Public Property BFspi() As iSensorSpi
+    Public Property BFspi() As iSensorSpi Implements iVIBEcontrol.BFspi
         Get
             Return _BFspi
         End Get
@@ -107,7 +107,7 @@ Public Class adis16000control
         End Set
     End Property
 
-    Public Property AutoModeOne() As Boolean
+    Public Property AutoModeOne() As Boolean Implements iVIBEcontrol.AutoModeOne
         Get
             Return _AutoModeOne
         End Get
@@ -116,7 +116,7 @@ Public Class adis16000control
         End Set
     End Property
 
-    Public Property userCancel() As Boolean
+    Public Property userCancel() As Boolean Implements iVIBEcontrol.userCancel
         Get
             Return _userCancel
         End Get
@@ -125,7 +125,7 @@ Public Class adis16000control
         End Set
     End Property
 
-    Public Property upDateIntervalSec() As Double
+    Public Property upDateIntervalSec() As Double Implements iVIBEcontrol.upDateIntervalSec
         Get
             Return _upDateIntervalSec
         End Get
@@ -133,7 +133,7 @@ Public Class adis16000control
             _upDateIntervalSec = value
         End Set
     End Property
-    Public Function UpdateIntervalRead() As Double
+    Public Function UpdateIntervalRead() As Double Implements iVIBEcontrol.UpdateIntervalRead
         Dim intervalSec As Double
         Dim IntervalUnitsSec As Double
         Dim IntervalCount As UInt32 = 0
@@ -180,7 +180,7 @@ Public Class adis16000control
             _sensor = value
         End Set
     End Property
-    Public Property Alarms() As AlarmsClass
+    Public Property Alarms() As AlarmsClass Implements iVIBEcontrol.Alarms
         Get
             Return _alarms
         End Get
@@ -219,7 +219,7 @@ Public Class adis16000control
             End If
         End Set
     End Property
-    Public Property SensorsOnNetwork() As iVIBEcontrol.SensorOnNetworkClass
+    Public Property SensorsOnNetwork() As iVIBEcontrol.SensorOnNetworkClass Implements iVIBEcontrol.SensorsOnNetwork
         Get
             Return _SensorsOnNetwork
         End Get
@@ -227,7 +227,7 @@ Public Class adis16000control
             _SensorsOnNetwork = value
         End Set
     End Property
-    Public Sub initializeDUT(ByVal prodNumber As Integer, ByRef Spi As AdisApi.iSensorSpi)
+    Public Sub initializeDUT(ByVal prodNumber As Integer, ByRef Spi As AdisApi.iSensorSpi) Implements iVIBEcontrol.initializeDUT
         Dim nextMsg As New FormMessage
         Dim id As UInt32 = Me.DUT.ReadUnsigned(Me.Reg("PROD_ID_16K"))   'Check the part number
         Dim rxd As UInt32 = 0
@@ -278,7 +278,7 @@ Public Class adis16000control
             If SensorsOnNetwork.IsActive(bitID) Then Me.sensorSelected = bitID
         Next
     End Sub
-    Public Sub SensorAdd(ByVal sID As Integer)
+    Public Sub SensorAdd(ByVal sID As Integer) Implements iVIBEcontrol.SensorAdd
         Dim Cancel As Boolean = False
         Dim nextMsg As New FormMessage
         ' The buffer clear is sent before the node number is placed in COMMAND_DATA_BUF.
@@ -291,7 +291,7 @@ Public Class adis16000control
         'Test the sensor that we just added to be sure that it responded
         If Cancel = Me.TestSensor(sID) Then Exit Sub
     End Sub
-    Public Sub SensorRemovePreserveID(ByVal sID As Integer)
+    Public Sub SensorRemovePreserveID(ByVal sID As Integer) Implements iVIBEcontrol.SensorRemovePreserveID
         Dim nextMsg As New FormMessage
         'Select the sensor that we want to remove from the network.
         Me.DUT.WriteInteger(Me.Reg("COMMAND_DATA_BUF"), sID)
@@ -303,7 +303,7 @@ Public Class adis16000control
         'Update the network sensor list
         Me.SensorsOnNetwork.setNotActive(sID)
     End Sub
-    Public Sub SensorEraseNetID(ByVal sID As Integer)
+    Public Sub SensorEraseNetID(ByVal sID As Integer) Implements iVIBEcontrol.SensorEraseNetID
         Dim nextMsg As New FormMessage
         ' Select the sensor
         '------------------
@@ -318,7 +318,7 @@ Public Class adis16000control
         'Update the network sensor list
         Me.SensorsOnNetwork.setNotActive(sID)
     End Sub
-    Public Sub SensorDetectAll()
+    Public Sub SensorDetectAll() Implements iVIBEcontrol.SensorDetectAll
         Dim nextNodeId As Integer = 0
         Dim savedNodeId As Integer = Me.sensorSelected
         'Before auto  detecting sensors remove all previously detected sensors
@@ -390,7 +390,7 @@ Public Class adis16000control
     End Sub
 
 
-    Public Function AlarmStatusRead() As List(Of UInt32)
+    Public Function AlarmStatusRead() As List(Of UInt32) Implements iVIBEcontrol.AlarmStatusRead
         Dim ALM_X_Value As UInt32 = 0
         Dim ALM_Y_Value As UInt32 = 0
         Dim ReturnValues As New List(Of UInt32)
@@ -404,7 +404,7 @@ Public Class adis16000control
         ReturnValues.Add(ALM_Y_Value)
         Return ReturnValues
     End Function
-    Public Property recInfo() As iVIBEcontrol.RecInfoClass
+    Public Property recInfo() As iVIBEcontrol.RecInfoClass Implements iVIBEcontrol.recInfo
         Get
             Return _recinfo
         End Get
@@ -412,7 +412,7 @@ Public Class adis16000control
             _recinfo = value
         End Set
     End Property
-    Public Sub RecInfo_Decode(ByVal Info1 As UInt32, ByVal Info2 As UInt32)
+    Public Sub RecInfo_Decode(ByVal Info1 As UInt32, ByVal Info2 As UInt32) Implements iVIBEcontrol.RecInfo_Decode
         Dim msk As Double = &HC000
         ' Bits 15:14 of Info1 give the sample-rate option (0 to 3). The mask isolates the top two
         ' bits, so dividing by 16384 gives a whole number.
@@ -441,7 +441,7 @@ Public Class adis16000control
         'END: Decode Info1-------------
         msk = &H3
     End Sub
-    Public Function AlarmsReadAll() As AlarmsClass.LsbValuesArray()
+    Public Function AlarmsReadAll() As AlarmsClass.LsbValuesArray() Implements iVIBEcontrol.AlarmsReadAll
         Dim alarmXValue As UInt32
         Dim alarmYValue As UInt32
         Dim aLsbs(3) As AlarmsClass.LsbValuesArray
@@ -473,7 +473,7 @@ Public Class adis16000control
 
         Return aLsbs
     End Function
-    Public Function AlarmsReadSRO(ByVal SROpt As Integer) As AlarmsClass.LsbValuesArray
+    Public Function AlarmsReadSRO(ByVal SROpt As Integer) As AlarmsClass.LsbValuesArray Implements iVIBEcontrol.AlarmsReadSRO
         Dim Spnt As UInt32 = 0
         Dim index As UInt32
         Dim alarmYValue As UInt32
@@ -510,7 +510,7 @@ Public Class adis16000control
         Return sampleBundleLsbV
 
     End Function
-    Public Sub AlarmsWrite(ByVal aLsbs() As AlarmsClass.LsbValuesArray)
+    Public Sub AlarmsWrite(ByVal aLsbs() As AlarmsClass.LsbValuesArray) Implements iVIBEcontrol.AlarmsWrite
         Dim Spnt As UInt32
         Dim index As Integer
         Dim alarmXValue As UInt32
@@ -563,19 +563,19 @@ Public Class adis16000control
     End Sub
 
 
-    Public Sub RecInfo_Read()
+    Public Sub RecInfo_Read() Implements iVIBEcontrol.RecInfo_Read
         Dim Info1 As UInt32 = Me.DUT.ReadUnsigned(Me.Reg("REC_INFO1"))
         Thread.Sleep(1)
         Dim Info2 As UInt32 = Me.DUT.ReadUnsigned(Me.Reg("REC_INFO2"))
         Me.RecInfo_Decode(Info1, Info2)
     End Sub
-    Public Overridable Function readSelectedAxis(ByVal reglist As IEnumerable(Of RegMapClasses.RegClass), ByVal nSamples As UInt32) As Double()
+    Public Overridable Function readSelectedAxis(ByVal reglist As IEnumerable(Of RegMapClasses.RegClass), ByVal nSamples As UInt32) As Double() Implements iVIBEcontrol.readSelectedAxis
         Dim data() As Double = {}
         data = DUT.ReadScaledValue(reglist, nSamples)
         Return data
     End Function
 
-    Public Sub RecordControl_Read()
+    Public Sub RecordControl_Read() Implements iVIBEcontrol.RecordControl_Read
         Dim mode As UInt32 = Me.DUT.ReadUnsigned(Me.Reg("REC_CTRL1"))
         Select Case CInt(mode And &H3)
             Case 0 'manualFFT
@@ -661,13 +661,13 @@ Public Class adis16000control
             Thread.Sleep(1)
         End If
     End Sub
-    Public Overridable Sub writeEscape()
+    Public Overridable Sub writeEscape() Implements iVIBEcontrol.writeEscape
         ' Sent only in AutomaticFFT mode; other modes write nothing.
         If Me.RecordMode = iVIBEcontrol.CapMode.AutomaticFFT Then
             Me.DUT.WriteUnsigned(Me.Reg("COMMAND_S"), &H320) 'Selects the master node and write the base function value of  the command register.
         End If
     End Sub
-    Public Function CancelOp() As Boolean
+    Public Function CancelOp() As Boolean Implements iVIBEcontrol.CancelOp
         Me.userCancel = True
         If Me.RecordMode = iVIBEcontrol.CapMode.realTimeDomain Then
             Me.RealTimeStop()
@@ -709,7 +709,7 @@ Public Class adis16000control
         Me.sensorSelected = savedNodeID
         Return noError
     End Function
-    Public Overridable Sub AquireBufData()
+    Public Overridable Sub AquireBufData() Implements iVIBEcontrol.AquireBufData
         For i As Integer = 1 To 6
             Dim tmp(511) As Double
             Me.Sensor(i).dataX = tmp
@@ -724,14 +724,14 @@ Public Class adis16000control
         Me.DUT.WriteUnsigned(Me.Reg("COMMAND_16K"), &H2)
         Thread.Sleep(1)
     End Sub
-    Public Sub RealTimeStop()
+    Public Sub RealTimeStop() Implements iVIBEcontrol.RealTimeStop
         ' waitForGPIO clears userCancel on entry, so this blocks until RDY completes a cycle or
         ' another cancel arrives. userCancel is then set and the stop command sent.
         Me.waitForGPIO()
         Me.userCancel = True
         Me.DUT.WriteUnsigned(Me.Reg("COMMAND_S"), &H800)
     End Sub
-    Public Function waitForCapture(Optional ByVal TwoLevels As Boolean = False) As Boolean
+    Public Function waitForCapture(Optional ByVal TwoLevels As Boolean = False) As Boolean Implements iVIBEcontrol.waitForCapture
         Dim Cancel As Boolean = True
         Cancel = Me.waitForGPIO()
 
@@ -739,7 +739,7 @@ Public Class adis16000control
         ReadScaledBufferData(Me.sensorSelected)
         Return Cancel
     End Function
-    Public Function waitForNetCapture() As Boolean
+    Public Function waitForNetCapture() As Boolean Implements iVIBEcontrol.waitForNetCapture
         Dim savedNodeID As Integer
         Dim Cancel As Boolean = True
         Cancel = Me.waitForGPIO()
@@ -765,6 +765,9 @@ Public Class adis16000control
         Return Cancel
     End Function
 
+    Public Sub ReadBuffers() Implements iVIBEcontrol.ReadBuffers
+        ReadScaledBufferData(Me.sensorSelected)
+    End Sub
 
     Private Sub ReadScaledBufferData(ByVal sID As Integer)
         Dim tmp(255) As Double
@@ -787,13 +790,13 @@ Public Class adis16000control
         ' the X read stopped.
         Me.DUT.WriteUnsigned(Me.Reg("BUF_PNTR"), 0)
         Thread.Sleep(1)
-        tmp = Me.DUT.ReadScaledValue(Me.Reg("X_BUF"), Me.BufferWidth)
+        tmp = Me.DUT.ReadScaledValue(Me.Reg("X_BUF"), CUInt(Me.BufferWidth))
         Dim data(tmp.Length - 1) As Double
         Me.Sensor(Me.sensorSelected).dataX = data
         Array.Copy(tmp, Me.Sensor(Me.sensorSelected).dataX, tmp.Length)
         Me.DUT.WriteUnsigned(Me.Reg("BUF_PNTR"), 0)
         Thread.Sleep(1)
-        tmp = Me.DUT.ReadScaledValue(Me.Reg("Y_BUF"), Me.BufferWidth)
+        tmp = Me.DUT.ReadScaledValue(Me.Reg("Y_BUF"), CUInt(Me.BufferWidth))
         Dim data1(tmp.Length - 1) As Double
         Me.Sensor(Me.sensorSelected).dataY = data1
         Array.Copy(tmp, Me.Sensor(Me.sensorSelected).dataY, tmp.Length)
@@ -833,7 +836,7 @@ Public Class adis16000control
 
 
     End Sub
-    Public Function waitForRealTimeData() As Boolean
+    Public Function waitForRealTimeData() As Boolean Implements iVIBEcontrol.waitForRealTimeData
         Dim Cancel As Boolean = True
         Cancel = Me.waitForGPIO()
         ' Read the buffered data from the master sensor only once.
@@ -848,7 +851,10 @@ Public Class adis16000control
         Return Cancel
 
     End Function
-    Public Sub RealTimeSamplingInitialize()
+    Public Function waitForRealTimeDataREADYPIN() As Boolean Implements iVIBEcontrol.waitForRealTimeDataREADYPIN
+        Return waitForRealTimeData()
+    End Function
+    Public Sub RealTimeSamplingInitialize() Implements iVIBEcontrol.RealTimeSamplingInitialize
         'Read base function value for the selected sensor
         Dim recCtrl As Long = Me.DUT.ReadUnsigned(Me.Reg("REC_CTRL1"))
 
@@ -865,7 +871,7 @@ Public Class adis16000control
 
     End Sub
 
-    Public Function waitForDR() As Boolean
+    Public Function waitForDR() As Boolean Implements iVIBEcontrol.waitForDR
         Dim regV As RegMapCollection
         Dim nextResult As Boolean = True
         regV = New RegMapCollection
@@ -884,7 +890,7 @@ Public Class adis16000control
         Me.BFspi.DrActive = False
         Return nextResult
     End Function
-    Public Function waitForGPIO() As Boolean
+    Public Function waitForGPIO() As Boolean Implements iVIBEcontrol.waitForGPIO
         Dim statusIsOK As Boolean
         Dim nextResult As Boolean = True
         Dim rdyInput As gpioBit
@@ -1010,7 +1016,7 @@ Public Class adis16000control
         Dim x6 As Boolean = Me.SensorsOnNetwork.hasNewData(6)
     End Sub
 
-    Public Sub PeriodicModeSet(ByVal upDateSec As Integer)
+    Public Sub PeriodicModeSet(ByVal upDateSec As Integer) Implements iVIBEcontrol.PeriodicModeSet
         Dim savedNodeID As Integer = Me.sensorSelected
         Dim secondsCount As Integer = 0
         secondsCount = upDateSec
@@ -1033,10 +1039,10 @@ Public Class adis16000control
         Me.sensorSelected = savedNodeID
     End Sub
 
-    Public Sub Trigger()
+    Public Sub Trigger() Implements iVIBEcontrol.Trigger
         Me.DUT.WriteUnsigned(Me.Reg("COMMAND_16K"), &H2) 'Trigger the acquistion
     End Sub
-    Public Function GetCalDate() As Integer
+    Public Function GetCalDate() As Integer Implements iVIBEcontrol.GetCalDate
 
         Dim mth, yr As Integer
         Dim data1() As UInt32
@@ -1052,7 +1058,7 @@ Public Class adis16000control
             Return 10000 * mth + yr
         End If
     End Function
-    Public Overridable Function SampleRateGet(Optional ByVal externalFrequency As Double = 0) As Double
+    Public Overridable Function SampleRateGet(Optional ByVal externalFrequency As Double = 0) As Double Implements iVIBEcontrol.SampleRateGet
         Dim fs As Double
         ' A positive externalFrequency is returned as is and SMPL_PRD is not read.
         If externalFrequency > 0 Then
@@ -1065,7 +1071,7 @@ Public Class adis16000control
         fs = 819.2 / (2 ^ octSel)
         Return fs
     End Function
-    Public Function GetDataLogText(ByVal delim As String) As List(Of String)
+    Public Function GetDataLogText(ByVal delim As String) As List(Of String) Implements iVIBEcontrol.GetDataLogText
         Dim record1 As Integer
         Dim record2 As Integer
         Dim sTextline As New List(Of String)
@@ -1128,7 +1134,7 @@ Public Class adis16000control
         Return sTextline
     End Function
 
-    Public Function GetRevision() As Double
+    Public Function GetRevision() As Double Implements iVIBEcontrol.GetRevision
         Dim major As Integer
         major = Me.bcd2dec(Me.DUT.ReadUnsigned(Me.Reg("REV")))
         If (major < 0) Then
@@ -1138,35 +1144,35 @@ Public Class adis16000control
             Return (major / 100)
         End If
     End Function
-    Public Overridable Function ProductNumberGet() As Integer
+    Public Overridable Function ProductNumberGet() As Integer Implements iVIBEcontrol.ProductNumberGet
         Dim nextProdVal As Integer
         nextProdVal = Me.DUT.ReadUnsigned(Me.Reg("PROD_ID_16K"))
         Return nextProdVal
     End Function
-    Public Sub UpdateFlash()
+    Public Sub UpdateFlash() Implements iVIBEcontrol.UpdateFlash
         Me.DUT.WriteUnsigned(Me.Reg(flashReg), flashWord)
         ' flashReg, flashWord and flashDelay are protected so a subclass can use a different
         ' register, value or wait.
         Thread.Sleep(flashDelay)
     End Sub
 
-    Public Function ReadEndurance() As UInt32
+    Public Function ReadEndurance() As UInt32 Implements iVIBEcontrol.ReadEndurance
         Dim errCount() As UInt32
         errCount = Me.DUT.ReadUnsigned(New RegClass() {Me.Reg("ENDURANCE_UPR"), Me.Reg("ENDURANCE_LWR")})
         ' UPR is the high 16 bits; UPR 2 and LWR 5 give 2 * 65536 + 5 = 131077.
         Return (errCount(0) << 16 Or errCount(1))
     End Function
 
-    Public Overridable Sub SetupDataReady(ByVal dio As Integer, ByVal Enable As Boolean, ByVal Polarity As Boolean)
+    Public Overridable Sub SetupDataReady(ByVal dio As Integer, ByVal Enable As Boolean, ByVal Polarity As Boolean) Implements iVIBEcontrol.SetupDataReady
         Me.DUT.WriteUnsigned(Me.Reg("GPO"), &H8)
     End Sub
 
-    Public Overridable Sub EnableExternalTrigger(ByVal enable As Boolean)
+    Public Overridable Sub EnableExternalTrigger(ByVal enable As Boolean) Implements iVIBEcontrol.EnableExternalTrigger
     End Sub
-    Public Sub ResetDut()
+    Public Sub ResetDut() Implements iVIBEcontrol.ResetDut
         Me.DUT.WriteUnsigned(Me.Reg("COMMAND_16K"), &H80)
     End Sub
-    Public Sub writeCommand(ByVal cmdKey As String)
+    Public Sub writeCommand(ByVal cmdKey As String) Implements iVIBEcontrol.writeCommand
         Dim nextCmd As CommandClass = Nothing
 
         Try
@@ -1183,9 +1189,9 @@ Public Class adis16000control
             MsgBox(exc.Message & nextMsg, MsgBoxStyle.Critical)
         End Try
     End Sub
-    Public Overridable Sub configGPIOdataReady()
+    Public Overridable Sub configGPIOdataReady() Implements iVIBEcontrol.configGPIOdataReady
     End Sub
-    Public Function bcd2dec(ByVal word As UInt32) As Integer
+    Public Function bcd2dec(ByVal word As UInt32) As Integer Implements iVIBEcontrol.bcd2dec
         Dim value As Integer
         Dim retVal As Integer
         value = 0
@@ -1200,7 +1206,7 @@ Public Class adis16000control
         Next
         Return value
     End Function
-    Public Function dec2bcd(ByVal dec As Integer) As UInt16
+    Public Function dec2bcd(ByVal dec As Integer) As UInt16 Implements iVIBEcontrol.dec2bcd
         Dim word As UInt16 = 0, q As UInt16
 
         ' Inputs outside 0 to 9999 throw; 1234 gives &H1234.

@@ -27,6 +27,7 @@ Public Class adis16223control
             Me.Reg = Reg
             Me.cmdCollection = cmdCollection
             Me.BFspi = BFspi
+            dConSdp = SDP
             ' AlarmStatus is used from index 1 to 3, and index 0 stays Nothing.
             AlarmStatus(1) = New iVIBEcontrol.AlarmStatusClass
             AlarmStatus(2) = New iVIBEcontrol.AlarmStatusClass
@@ -142,6 +143,10 @@ Public Class adis16223control
         Dim retval As Boolean = False
         retval = True
         Return retval
+    End Function
+
+    Public Function waitForRealTimeDataREADYPIN() As Boolean Implements iVIBEcontrol.waitForRealTimeDataREADYPIN
+        Return waitForRealTimeData()
     End Function
 
     Private _sensorSelected As Integer = 1
@@ -290,7 +295,7 @@ Public Class adis16223control
         Return retVal
     End Function
 
-    Public Overridable Sub AlarmsWrite(ByVal aLsbs() As AlarmsClass.LsbValuesArray)
+    Public Overridable Sub AlarmsWrite(ByVal aLsbs() As AlarmsClass.LsbValuesArray) Implements iVIBEcontrol.AlarmsWrite
         ' writes all the alarm bits
         Dim AlmWord As UInt32 = 0
         Dim Selector As Integer = 0
@@ -331,7 +336,7 @@ Public Class adis16223control
         Next
     End Sub
 
-    Public Sub RecInfo_Read()
+    Public Sub RecInfo_Read() Implements iVIBEcontrol.RecInfo_Read
         Dim RecInfo1 As UInt32
         Dim RecInfo2 As UInt32
 
@@ -340,7 +345,7 @@ Public Class adis16223control
         RecInfo_Decode(RecInfo1, RecInfo2)
     End Sub
 
-    Public Sub RecInfo_Decode(ByVal Info1 As UInt32, ByVal Info2 As UInt32)
+    Public Sub RecInfo_Decode(ByVal Info1 As UInt32, ByVal Info2 As UInt32) Implements iVIBEcontrol.RecInfo_Decode
         Dim mask As Double
         Dim decodeRcc As Double
         Dim rcc As Double
@@ -411,7 +416,7 @@ Public Class adis16223control
     ''' changes BufferWidth and writes a record-mode command back to the device. The two-bit code
     ''' covers all four cases, so a mode is always assigned.
     ''' </summary>
-    Public Sub RecordControl_Read()
+    Public Sub RecordControl_Read() Implements iVIBEcontrol.RecordControl_Read
         'RecordMode Decoded
         Dim decodeRecordMode As UInt32
         decodeRecordMode = Dut.ReadUnsigned(Me.Reg("REC_CTRL1"))
@@ -489,7 +494,7 @@ Public Class adis16223control
         End Select
     End Sub
 
-    Public Function CancelOp() As Boolean  ' needed for ftdi code exit
+    Public Function CancelOp() As Boolean Implements iVIBEcontrol.CancelOp ' needed for ftdi code exit
         writeCommand("Record start/stop")
     End Function
 
@@ -541,7 +546,6 @@ Public Class adis16223control
         ' waits for data ready
         ' then collects data
         Dim bufLen As Int32 = 0
-        Dim LsbG As Double = 1.0
         Dim retVal As Boolean = False
         Dim Avgcnt As Integer
 
@@ -551,7 +555,12 @@ Public Class adis16223control
         If retVal = False Then
             Return False
         End If
+        ReadBuffers()
+        Return retVal
+    End Function
 
+    Public Sub ReadBuffers() Implements iVIBEcontrol.ReadBuffers
+        Dim LsbG As Double = 1.0
         ' These flags live on the shared register map, so they must be put back to True before
         ' returning. An exception from a buffer read below skips that reset and leaves them False.
         Dim twosComp As Boolean
@@ -603,8 +612,7 @@ Public Class adis16223control
         Me.Reg("X_BUF").isTwosComp = True
         Me.Reg("Y_BUF").isTwosComp = True
         Me.Reg("Z_BUF").isTwosComp = True
-        Return retVal
-    End Function
+    End Sub
 
     ''' <summary>
     ''' The two registers are read together in one call, in the order DAY_MONTH then YEAR. The

@@ -176,6 +176,9 @@ Public Class adis16227control
         End If
         Return waitForRealDataReady
     End Function
+    Public Function waitForRealTimeDataREADYPIN() As Boolean Implements iVIBEcontrol.waitForRealTimeDataREADYPIN
+        Return waitForRealTimeData()
+    End Function
     Private _sensorSelected As Integer = 1
     Public Property sensorSelected As Integer Implements iVIBEcontrol.sensorSelected
         Get
@@ -406,7 +409,7 @@ Public Class adis16227control
         End Select
     End Function
 
-    Public Overridable Function readSelectedAxis(reglist As IEnumerable(Of RegMapClasses.RegClass), nSamples As UInt32) As Double()
+    Public Overridable Function readSelectedAxis(reglist As IEnumerable(Of RegMapClasses.RegClass), nSamples As UInt32) As Double() Implements iVIBEcontrol.readSelectedAxis
         Dim Data(-1) As Double
         Data = Dut.ReadScaledValue(reglist, nSamples)
         Return Data
@@ -568,9 +571,9 @@ Public Class adis16227control
         Reg("X_BUF").IsTwosComp = readSign
         Reg("Y_BUF").IsTwosComp = readSign
         Reg("Z_BUF").IsTwosComp = readSign
-        Sensor(sensorSelected).dataX = Dut.ReadScaledValue(Reg("X_BUF"), BufferWidth)
-        Sensor(sensorSelected).dataY = Dut.ReadScaledValue(Reg("Y_BUF"), BufferWidth)
-        Sensor(sensorSelected).dataZ = Dut.ReadScaledValue(Reg("Z_BUF"), BufferWidth)
+        Sensor(sensorSelected).dataX = Dut.ReadScaledValue(Reg("X_BUF"), CUInt(BufferWidth))
+        Sensor(sensorSelected).dataY = Dut.ReadScaledValue(Reg("Y_BUF"), CUInt(BufferWidth))
+        Sensor(sensorSelected).dataZ = Dut.ReadScaledValue(Reg("Z_BUF"), CUInt(BufferWidth))
         RecInfo_Read()
         ' RecInfo_Read runs after the buffers are read, so the divisor comes from the range in
         ' force when the data was fetched. For example, a 20 g range divides by 3.5, and by 7
@@ -638,6 +641,7 @@ Public Class adis16227control
     Public Function GetDataLogText(delim As String) As List(Of String) Implements iVIBEcontrol.GetDataLogText
         Dim reading As UInt32
         Dim fData As New List(Of String)
+        reading = Dut.ReadUnsigned(Reg("REC_INFO"))
         fData.Add("REC_INFO1" & delim & reading.ToString)
 
         reading = Dut.ReadUnsigned(Reg("STATUS"))
@@ -770,7 +774,7 @@ Public Class adis16227control
     End Sub
 
 
-    Public Function waitForDR() As Boolean
+    Public Function waitForDR() As Boolean Implements iVIBEcontrol.waitForDR
         Dim cyclecount As Integer = 0
         Dim Status As UInt32
         Dim elapsedTime As TimeSpan
@@ -791,7 +795,7 @@ Public Class adis16227control
         End If
         Return True
     End Function
-    Public Function waitForGPIO() As Boolean
+    Public Function waitForGPIO() As Boolean Implements iVIBEcontrol.waitForGPIO
         Dim waitForDataReady As Boolean = True
         Dim allConnector As sdpApi1.SdpConnector = sdpApi1.SdpConnector.SC_1
         Dim gpio As sdpApi1.Gpio = dConSdp().NewGpio(allConnector)
@@ -865,7 +869,7 @@ Public Class adis16227control
     End Sub
 
 #Region "Utility Functions"
-    Public Function bcd2dec(word As UInt32) As Integer
+    Public Function bcd2dec(word As UInt32) As Integer Implements iVIBEcontrol.bcd2dec
         Dim x As Integer
         Dim ans As Integer = 0
         Dim val As UInt32 = 0
@@ -880,7 +884,7 @@ Public Class adis16227control
         Loop Until val > 3
         Return ans
     End Function
-    Public Function dec2bcd(dec As Integer) As UInt16
+    Public Function dec2bcd(dec As Integer) As UInt16 Implements iVIBEcontrol.dec2bcd
         Dim x As UShort
         Dim ans As UShort
         ans = 0

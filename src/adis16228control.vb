@@ -372,7 +372,7 @@ Public Class adis16228control
         Next
         Return tmp
     End Function
-    Function AlarmsReadSRO(ByVal SROpt As Integer) As AlarmsClass.LsbValuesArray
+    Function AlarmsReadSRO(ByVal SROpt As Integer) As AlarmsClass.LsbValuesArray Implements iVIBEcontrol.AlarmsReadSRO
         Dim ptr As UInt32 = 0
         Dim software_offset As UInt32
         Dim frequencyLow As UInt32
@@ -572,7 +572,7 @@ Public Class adis16228control
         Dut.WriteRegByte(&HE8, &HE8)
     End Sub
 
-    Sub RealTimeSamplingInitialize()
+    Sub RealTimeSamplingInitialize() Implements iVIBEcontrol.RealTimeSamplingInitialize
         writeCommand("Record Mode Real Time")
         If axisSelected = iVIBEcontrol.axis.x Then
             ' Every axis is stored in dataX here. In real-time mode GetDataLogText reads dataX for
@@ -961,7 +961,7 @@ Public Class adis16228control
     ''' every 1 ms with no limit. userCancel is cleared on entry, and the result is True even after
     ''' a cancel.
     ''' </summary>
-    Function waitForDR() As Boolean
+    Function waitForDR() As Boolean Implements iVIBEcontrol.waitForDR
         Dim errorCount As Integer = 0
         Dim retval As Boolean = True
         userCancel = False
@@ -1030,7 +1030,7 @@ Public Class adis16228control
     ''' reads low. userCancel is cleared on entry, so a cancel set before the call is ignored and
     ''' only one set during the loop ends it.
     ''' </summary>
-    Function waitForGPIO() As Boolean
+    Function waitForGPIO() As Boolean Implements iVIBEcontrol.waitForGPIO
         ' de-bounce DR pin, wait until low
         Dim retval As Boolean = True
         Dim errorCount As Integer = 0
@@ -1116,7 +1116,7 @@ Public Class adis16228control
     ''' The inverse of bcd2dec for 0 to 9999; for example, 1234 gives &amp;H1234. Outside that range
     ''' it throws ArgumentException.
     ''' </summary>
-    Function dec2bcd(ByVal dec As Integer) As UInt16
+    Function dec2bcd(ByVal dec As Integer) As UInt16 Implements iVIBEcontrol.dec2bcd
         dec2bcd = 0
         If dec < 0 Or dec > 9999 Then
             Throw New System.ArgumentException("Value passed to dec2bcd out of range. Valid range is 0<=dec<=9999")
