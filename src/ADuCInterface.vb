@@ -113,7 +113,7 @@ Public Class ADuCInterface
     ''' offset. With Averages = 0 the loop is skipped and 0 is returned.
     ''' </summary>
     Public Function ReadRegDataAverage(reg As RegClass, ByVal Averages As UInt32) As Double
-        Dim holder As UInt32
+        Dim holder As Int64
         Dim Average As Double = Nothing
         For index As UInt32 = 1 To Averages
             holder = ReadRegWord(reg)
@@ -339,7 +339,7 @@ Public Class ADuCInterface
     ''' </summary>
     Public Function UnscaleRegData(ByVal Reg As RegClass, ByVal Data As Double) As UInt32
         If Reg.IsFloat Then
-            Return EncodeFloat(CInt((Data + Reg.Offset) / Reg.Scale))
+            Return EncodeFloat(CSng((Data + Reg.Offset) / Reg.Scale))
         Else
             Return EncodeTwosComp(Reg, CLng((Data + Reg.Offset) / Reg.Scale))
         End If
@@ -431,13 +431,14 @@ Public Class ADuCInterface
     ''' </summary>
     Public Function ReadUnsigned(ByVal regList As IEnumerable(Of RegClass), numCaptures As UInteger) As UInt32() Implements IDutInterface.ReadUnsigned
         Dim txList As List(Of AddrDataPair) = MakeReadAddressList(regList)
+        SelectDevice()
         Dim rxList() As UInt16 = adis.ReadRegArray(txList, numCaptures)
         Return ConvertReadDataToU32(regList, rxList)
     End Function
 
     Public Function ReadUnsigned(ByVal regList As IEnumerable(Of RegClass), numCaptures As UInteger, numBuffers As UInteger) As UInt32() Implements IDutInterface.ReadUnsigned
         Dim txList As List(Of UInteger) = MakeReadAddressListStream(regList)
-
+        SelectDevice()
         Dim rxList() As UInt16 = adis.ReadRegArrayStream(txList, numCaptures, numBuffers)
         Return ConvertReadDataToU32Stream(regList, rxList)
 
