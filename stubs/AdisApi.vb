@@ -1,7 +1,6 @@
 ' Stand-in for the outside AdisApi library: the register interface over the SPI link and the
 ' board's settings. Written from this project's calls; adisRegInterface does its work on the
 ' device stand-in behind Spi (Spi.vb).
-Imports sdpApi1
 
 Namespace AdisApi
 
@@ -38,13 +37,11 @@ Namespace AdisApi
         Implements IRegInterface
 
         Private ReadOnly spi As Spi
-        Private ReadOnly resetPin As gpioBit
         Private stream As List(Of UInteger)
         Private streamCaptures As Integer
 
         Public Sub New(spi As Spi, resetPin As gpioBit)
             Me.spi = spi
-            Me.resetPin = resetPin
         End Sub
 
         ''' <summary>The link to the stand-in is always open.</summary>

@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ' Message boxes are closed from a Windows Forms timer on the thread that runs the job, so the
 ' tests run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>

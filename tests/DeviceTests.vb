@@ -344,6 +344,8 @@ Public Class DeviceTests
         Assert.Equal({&HF3, 1}, {CInt(b.Word("REC_CTRL1")), d.BufferWidth})
         d.RecordMode = iVIBEcontrol.CapMode.manualTimeDomain
         Assert.Equal({&HF2, 512}, {CInt(b.Word("REC_CTRL1")), d.BufferWidth})
+        d.RecordMode = iVIBEcontrol.CapMode.manualFFT
+        Assert.Equal({&HF0, 256}, {CInt(b.Word("REC_CTRL1")), d.BufferWidth})
         b.Word("REC_CTRL1") = 1
         d.RecordControl_Read()
         Assert.Equal({iVIBEcontrol.CapMode.AutomaticFFT, 256}, {d.RecordMode, d.BufferWidth})
