@@ -202,7 +202,7 @@ Public Class ADuCInterface
         Dim Max As Int64 = (2 ^ reg.ReadLen) / 2
         Dim Min As Int64 = -((2 ^ reg.ReadLen) / 2 + 1)
 
-        If data > (2 ^ reg.ReadLen) / 2 Or data < -((2 ^ reg.ReadLen) / 2 + 1) Then
+        If data >= (2 ^ reg.ReadLen) / 2 Or data < -((2 ^ reg.ReadLen) / 2) Then
             If data > 0 Then
                 data = 2 ^ reg.ReadLen / 2 - 1 'Max positive value for bit-length
             Else
@@ -466,6 +466,7 @@ Public Class ADuCInterface
         If reg.WriteFlag = False Then
             Throw New Exception("Attempted to write a read only register.")
         End If
+        SelectDevice()
         adis.WriteRegByte(GetAddrDataPair(reg, index, dat))
     End Sub
 
@@ -607,9 +608,9 @@ Public Class ADuCInterface
             Throw New ArgumentNullException("cmd must not be null.")
         End If
 
-        ' Bits that exist in the register. Example: NumBytes 1 gives 0xFF and NumBytes 2 gives
-        ' 0xFFFF.
-        regmask = Not (UInteger.MaxValue << reg.NumBytes * 8)
+        ' Bits that exist in the register. Example: NumBytes 1 gives 0xFF, NumBytes 2 gives
+        ' 0xFFFF and NumBytes 4 gives 0xFFFFFFFF.
+        regmask = Not (ULong.MaxValue << reg.NumBytes * 8)
 
         ' When the mask covers every register bit, the current value is not needed and the read is
         ' skipped.

@@ -171,8 +171,10 @@ Public Class adis16227control
         Dut.WriteUnsigned(Reg("BUF_PNTR"), &H0)
         If axisSelected = iVIBEcontrol.axis.x Then
             Sensor(sensorSelected).dataX = Dut.ReadScaledValue(Reg("X_BUF"), 116)
-        Else
+        ElseIf axisSelected = iVIBEcontrol.axis.y Then
             Sensor(sensorSelected).dataX = Dut.ReadScaledValue(Reg("Y_BUF"), 116)
+        ElseIf axisSelected = iVIBEcontrol.axis.z Then
+            Sensor(sensorSelected).dataX = Dut.ReadScaledValue(Reg("Z_BUF"), 116)
         End If
         Return waitForRealDataReady
     End Function
@@ -778,8 +780,7 @@ Public Class adis16227control
         Dim cyclecount As Integer = 0
         Dim Status As UInt32
         Dim elapsedTime As TimeSpan
-        ' Gives STATUS bit 7 up to 5 seconds to set. The return is False only when the elapsed
-        ' time has passed the limit.
+        ' Gives STATUS bit 7 up to 5 seconds to set. The return is False when it did not set.
         Dim startTime As TimeSpan = Now.TimeOfDay
         Dim expireTime As New TimeSpan(0, 0, 5)
         Dim datastat As Boolean = True 'Only loop if True
@@ -789,7 +790,7 @@ Public Class adis16227control
             elapsedTime = Now.TimeOfDay - startTime
             cyclecount = cyclecount + 1
         Loop
-        If elapsedTime > expireTime Then
+        If datastat Then
             MsgBox("polling Timed Out")
             Return False
         End If

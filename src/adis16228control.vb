@@ -574,14 +574,15 @@ Public Class adis16228control
 
     Sub RealTimeSamplingInitialize() Implements iVIBEcontrol.RealTimeSamplingInitialize
         writeCommand("Record Mode Real Time")
+        Reg("X_BUF").IsTwosComp = True
+        Reg("Y_BUF").IsTwosComp = True
+        Reg("Z_BUF").IsTwosComp = True
         If axisSelected = iVIBEcontrol.axis.x Then
-            ' Every axis is stored in dataX here. In real-time mode GetDataLogText reads dataX for
-            ' every axis, which matches this.
             Sensor(sensorSelected).dataX = Dut.ReadScaledValue(Reg("X_BUF"), 116)
         ElseIf axisSelected = iVIBEcontrol.axis.y Then
-            Sensor(sensorSelected).dataX = Dut.ReadScaledValue(Reg("Y_BUF"), 116)
+            Sensor(sensorSelected).dataY = Dut.ReadScaledValue(Reg("Y_BUF"), 116)
         ElseIf axisSelected = iVIBEcontrol.axis.z Then
-            Sensor(sensorSelected).dataX = Dut.ReadScaledValue(Reg("Z_BUF"), 116)
+            Sensor(sensorSelected).dataZ = Dut.ReadScaledValue(Reg("Z_BUF"), 116)
         End If
 
     End Sub
@@ -784,9 +785,9 @@ Public Class adis16228control
                     Case iVIBEcontrol.axis.x
                         dx = Sensor(sensorSelected).dataX(i)
                     Case iVIBEcontrol.axis.y
-                        dx = Sensor(sensorSelected).dataX(i)
+                        dx = Sensor(sensorSelected).dataY(i)
                     Case iVIBEcontrol.axis.z
-                        dx = Sensor(sensorSelected).dataX(i)
+                        dx = Sensor(sensorSelected).dataZ(i)
                 End Select
                 pointNumber = i + 1
                 GetDataLogText.Add( _

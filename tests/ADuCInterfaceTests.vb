@@ -27,7 +27,8 @@ Public Class ADuCInterfaceTests
         b.Dut.WriteUnsigned(r, 7)
         b.Dut.ReadScaledValue(r)
         b.Dut.ReadUnsigned(r, 2UI, 2UI)
-        Assert.Equal({"5@0", "5@1", "5@3", "5@4"}, log)
+        b.Dut.WriteByte(r, 0, 1)
+        Assert.Equal({"5@0", "5@1", "5@3", "5@4", "5@8"}, log)
     End Sub
 
     <Fact>
@@ -113,8 +114,10 @@ Public Class ADuCInterfaceTests
         Assert.Equal({&H8000US, &HFFFUS}, {b.Link.Word(&H10), b.Link.Word(&H12)})
         b.Dut.WriteClampedInteger({New RegDataI32(u12, -5)})
         Assert.Equal(0US, b.Link.Word(&H12))
-        b.Dut.WriteRegWord(s16, 70000)
+        b.Dut.WriteRegWord(s16, 32768)
         Assert.Equal(&H7FFFUS, b.Link.Word(&H10))
+        b.Dut.WriteRegWord(s16, -32769)
+        Assert.Equal(&H8000US, b.Link.Word(&H10))
     End Sub
 
     <Fact>
@@ -163,6 +166,10 @@ Public Class ADuCInterfaceTests
         b.Link.Word(&H10) = &HF0
         b.Dut.WriteCommand(ctrl, New CommandClass With {.RegLabel = "CTRL", .Mask = &HF, .Value = 5})
         Assert.Equal(&HF5US, b.Link.Word(&H10))
+        Dim long4 = b.AddReg("LONG", &H20) : long4.NumBytes = 4
+        b.Link.Word(&H20) = &HCCDD : b.Link.Word(&H22) = &HAABB
+        b.Dut.WriteCommand(long4, New CommandClass With {.RegLabel = "LONG", .Mask = &HFF00, .Value = &H1200})
+        Assert.Equal({&H12DDUS, &HAABBUS}, {b.Link.Word(&H20), b.Link.Word(&H22)})
         Dim before = b.Link.Transfers
         Dim took = Bench.Elapsed(Sub() b.Dut.WriteCommand(b.Reg, New CommandClass With {.RegLabel = "CTRL", .Mask = &HFFFF, .Value = 8, .Delay = 60}))
         Assert.Equal(8US, b.Link.Word(&H10))

@@ -288,6 +288,15 @@ Public Class DeviceTests
         Assert.True(d.waitForRealTimeData())
         Assert.Equal(0US, b.Word("BUF_PNTR"))
         Assert.Equal(Enumerable.Repeat(4.0, 116), d.Sensor(1).dataX)
+        d.axisSelected = iVIBEcontrol.axis.z
+        b.Word("Z_BUF") = &HFFC0
+        Assert.True(d.waitForRealTimeData())
+        Assert.Equal(Enumerable.Repeat(-64.0, 116), d.Sensor(1).dataX)
+        Dim timedOut As Boolean = True
+        Assert.Equal({"polling Timed Out"}, Bench.Dialogs(Sub() timedOut = d.waitForDR()))
+        Assert.False(timedOut)
+        b.Word("STATUS") = &H80
+        Assert.True(d.waitForDR())
     End Sub
 
     <Theory, InlineData(16227), InlineData(16228)>
@@ -378,19 +387,21 @@ Public Class DeviceTests
     <Fact>
     Public Sub Adis16228RealTimeSamplesTheSelectedAxis()
         Dim d = Make(16228)
-        b.Word("Z_BUF") = &HFFFE : b.Word("X_BUF") = 3 : b.Word("Y_BUF") = 6
+        b.Word("Z_BUF") = &HFFFE : b.Word("X_BUF") = &HFFFD : b.Word("Y_BUF") = 6
         d.axisSelected = iVIBEcontrol.axis.z
         Assert.True(d.waitForRealTimeData())
         Assert.Equal(Enumerable.Repeat(-2.0, 256), d.Sensor(1).dataZ)
         d.axisSelected = iVIBEcontrol.axis.x
         Assert.True(d.waitForRealTimeDataREADYPIN())
-        Assert.Equal(Enumerable.Repeat(3.0, 256), d.Sensor(1).dataX)
+        Assert.Equal(Enumerable.Repeat(-3.0, 256), d.Sensor(1).dataX)
         Assert.False(b.BFspi.DrActive)
         Assert.Equal(1UI, b.BFspi.ReadyPin.Bit)
+        d.RealTimeSamplingInitialize()
+        Assert.Equal(Enumerable.Repeat(-3.0, 116), d.Sensor(1).dataX)
         d.axisSelected = iVIBEcontrol.axis.y
         d.RealTimeSamplingInitialize()
         Assert.Equal(3US, b.Word("REC_CTRL1"))
-        Assert.Equal(Enumerable.Repeat(6.0, 116), d.Sensor(1).dataX)
+        Assert.Equal(Enumerable.Repeat(6.0, 116), d.Sensor(1).dataY)
     End Sub
 
     <Fact>
@@ -404,6 +415,8 @@ Public Class DeviceTests
         d.RecordMode = iVIBEcontrol.CapMode.realTimeDomain
         d.axisSelected = iVIBEcontrol.axis.z
         Fill(d, {5}, {6}, {7})
-        Assert.Equal({"1;5"}, d.GetDataLogText(";"))
+        Assert.Equal({"1;7"}, d.GetDataLogText(";"))
+        d.axisSelected = iVIBEcontrol.axis.y
+        Assert.Equal({"1;6"}, d.GetDataLogText(";"))
     End Sub
 End Class
