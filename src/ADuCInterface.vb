@@ -791,10 +791,10 @@ Public Class ADuCInterface
                     u16index += 1
                 Case 2
                     If regList(u32index Mod regList.Count).IsEmbedded Then
-                        ' An embedded two-byte register uses three received words, and only the
-                        ' third is kept as its value.
+                        ' An embedded two-byte register uses six received words, one per transfer
+                        ' of its read sequence, and only the third is kept as its value.
                         u32data(u32index) = u16data(u16index + 2)
-                        u16index += 2
+                        u16index += 5
                     Else
                         u32data(u32index) = u16data(u16index)
                     End If

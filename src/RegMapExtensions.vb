@@ -1,7 +1,7 @@
 Public Module RegMapExtensions
 
     ''' <summary>
-    ''' The 16-bit words that one capture of regList returns: 2 for a four-byte register, 3 for an
+    ''' The 16-bit words that one capture of regList returns: 2 for a four-byte register, 6 for an
     ''' embedded one and 1 for any other.
     ''' </summary>
     <Runtime.CompilerServices.Extension()>
@@ -11,7 +11,7 @@ Public Module RegMapExtensions
             If reg.NumBytes = 4 Then
                 count += 2
             ElseIf reg.IsEmbedded Then
-                count += 3
+                count += 6
             Else
                 count += 1
             End If

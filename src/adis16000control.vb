@@ -259,8 +259,8 @@ Public Class adis16000control
         If rxd < 1 Then
             'EEPROM is erased (no sensors are associated with this DUT-185
         Else
-            ' Counting down leaves the lowest active node selected after this loop. The ascending
-            ' loop further down then overrides it with the highest active node.
+            ' Counting down leaves the lowest active node selected after this loop, and the loop
+            ' further down keeps it.
             For bitID As Integer = 6 To 1 Step -1
                 nodeID = rxd And 2 ^ bitID
                 If nodeID > 0 Then
@@ -274,7 +274,7 @@ Public Class adis16000control
         '------------------------------------------------
         Me.DUT.WriteUnsigned(Me.Reg("GPO_CTRL"), &H8)
         'Update the base function value of sensor selector to the first detected nodeID
-        For bitID As Integer = 1 To 6
+        For bitID As Integer = 6 To 1 Step -1
             If SensorsOnNetwork.IsActive(bitID) Then Me.sensorSelected = bitID
         Next
     End Sub
@@ -286,6 +286,8 @@ Public Class adis16000control
         Me.DUT.WriteInteger(Me.Reg("COMMAND_16K"), &H1) 'Set command to clear the sensor data buffer and reset the buffer pointer
         Thread.Sleep(1)
         Me.DUT.WriteInteger(Me.Reg("COMMAND_DATA_BUF"), sID) 'Select the sensor that we want to add to the network.
+        Thread.Sleep(1)
+        Me.DUT.WriteInteger(Me.Reg("COMMAND_16K"), &H2000) 'Send add sensor command
         nextMsg.ShowMessage("Setting up sensor #" & sID.ToString() & " on the  network.", 5)
         nextMsg.Close()
         'Test the sensor that we just added to be sure that it responded
@@ -675,7 +677,7 @@ Public Class adis16000control
         If Me.RecordMode = iVIBEcontrol.CapMode.AutomaticFFT Then
             Me.AutomaticModeStopSelected()
         End If
-
+        Return True
     End Function
     Public Function AutomaticModeStopSelected() As Boolean
         Dim noError As Boolean = True
@@ -973,9 +975,9 @@ Public Class adis16000control
             statusIsOK = rdyInput.Read()
             globalIndex = globalIndex + 1
         End While
-        ' The result is the last RDY level read. userCancel is not checked afterwards, so a cancel
-        ' during the first loop, while RDY is high, returns True.
+        ' The result is the last RDY level read, and False after a cancel.
         nextResult = statusIsOK
+        If Me.userCancel Then nextResult = False
 
         Return nextResult
     End Function

@@ -495,7 +495,9 @@ Public Class adis16223control
     End Sub
 
     Public Function CancelOp() As Boolean Implements iVIBEcontrol.CancelOp ' needed for ftdi code exit
+        userCancel = True
         writeCommand("Record start/stop")
+        Return True
     End Function
 
     Public Overridable Sub AquireBufData() Implements iVIBEcontrol.AquireBufData
@@ -827,8 +829,8 @@ Public Class adis16223control
         Dim loopVar As Boolean = True
         ' userCancel is cleared first so that a stale cancel cannot end the wait at once. The loop
         ' has no upper bound: Timeout only counts passes. If the pin stays high, only another
-        ' thread setting userCancel ends the loop. The function returns True only when the pin
-        ' read low.
+        ' thread setting userCancel, as CancelOp does, ends the loop. The function returns True
+        ' only when the pin read low.
         userCancel = False
         Do
             loopVar = dataReadyBit.Read

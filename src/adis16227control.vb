@@ -509,6 +509,7 @@ Public Class adis16227control
         ElseIf RecordMode = iVIBEcontrol.CapMode.realTimeDomain Then
             writeCommand("Record start/stop")
         End If
+        Return ops_complete = 0
     End Function
     Public Overridable Sub AquireBufData() Implements iVIBEcontrol.AquireBufData
         writeCommand("Record start/stop")

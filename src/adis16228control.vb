@@ -588,7 +588,7 @@ Public Class adis16228control
     End Sub
     Function CancelOp() As Boolean Implements iVIBEcontrol.CancelOp
         userCancel = True
-        Dim tmpBool As Boolean
+        Dim tmpBool As Boolean = True
         ' In the three buffered modes the escape byte is written up to 100 times, 1 ms apart,
         ' until STATUS bit 7 clears. After 100 tries the loop stops whether or not the bit
         ' cleared. Automatic FFT then also sends a start/stop command.
@@ -610,13 +610,14 @@ Public Class adis16228control
                 statusCode = (tmp And &H80) / &H80
                 i += 1
             Loop Until (statusCode = 0 Or i >= 100)
+            tmpBool = (statusCode = 0)
             If RecordMode = iVIBEcontrol.CapMode.AutomaticFFT Then
                 writeCommand("Record start/stop")
             End If
         ElseIf RecordMode = iVIBEcontrol.CapMode.realTimeDomain Then
             writeCommand("Record start/stop")
         End If
-        ' tmpBool is never assigned, so the result is False on every path.
+        ' The result is False only when STATUS bit 7 did not clear.
         Return tmpBool
     End Function
     Sub RealTimeStop() Implements iVIBEcontrol.RealTimeStop

@@ -63,7 +63,10 @@ Namespace AdisApi
             Return words.ToArray()
         End Function
 
-        ''' <summary>Runs the list once per capture: writes its bytes, and reads where data is Nothing.</summary>
+        ''' <summary>
+        ''' Runs the list once per capture: writes its bytes, and reads where data is Nothing. Every
+        ''' transfer returns a word: a read the word it read, a write the word it wrote into.
+        ''' </summary>
         Public Function ReadRegArray(addrData As IEnumerable(Of AddrDataPair), numCaptures As UInteger) As UShort() Implements IRegInterface.ReadRegArray
             Dim words As New List(Of UShort)
             For capture As UInteger = 1 To numCaptures
@@ -72,6 +75,7 @@ Namespace AdisApi
                         words.Add(spi.ReadWord(pair.address))
                     Else
                         spi.WriteByte(pair.address, pair.data)
+                        words.Add(spi.Word(pair.address))
                     End If
                 Next
             Next
@@ -134,8 +138,11 @@ Namespace AdisApi
 
     ''' <summary>The evaluation board: hands out its GPIO ports.</summary>
     Public Class AdisBase
+        ''' <summary>Holds the data-ready line high, as a sensor that never ends a capture does.</summary>
+        Public Property ReadyHeld As Boolean
+
         Public Function NewGpio(connector As SdpConnector) As Gpio
-            Return New Gpio()
+            Return New Gpio(Me)
         End Function
     End Class
 

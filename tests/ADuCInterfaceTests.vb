@@ -38,12 +38,15 @@ Public Class ADuCInterfaceTests
         Dim high = b.AddReg("HIGH", &H13) : high.NumBytes = 1
         Dim long4 = b.AddReg("LONG", &H20) : long4.NumBytes = 4
         Dim signed = b.AddReg("SIGNED", &H30) : signed.IsTwosComp = True : signed.ReadLen = 12
+        Dim emb = b.AddReg("EMB", &H40, page:=&H50) : emb.IsEmbedded = True
+        b.Link.Word(&H40) = &H1234
         b.Link.Word(&H10) = &HBEEF
         b.Link.Word(&H12) = &HA55A
         b.Link.Word(&H20) = &H5678 : b.Link.Word(&H22) = &H1234
         b.Link.Word(&H30) = &HFFFE
         Assert.Equal({&HBEEFUI, &H5AUI, &HA5UI, &H12345678UI}, b.Dut.ReadUnsigned({word, low, high, long4}))
         Assert.Equal({&HBEEFUI, &HBEEFUI, &HBEEFUI}, b.Dut.ReadUnsigned(word, 3UI))
+        Assert.Equal({&H1234UI, &HBEEFUI}, b.Dut.ReadUnsigned({emb, word}))
         Assert.Equal(&H5AUS, b.Dut.ReadRegByte(low))
         Assert.Equal(&HA5US, b.Dut.ReadRegByte(high))
         Assert.Equal(&HBEEFUS, b.Dut.ReadRegData(word))

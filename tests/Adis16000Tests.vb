@@ -21,14 +21,14 @@ Public Class Adis16000Tests
     End Sub
 
     <Fact>
-    Public Sub InitializeMarksThePairedNodesAndSelectsTheHighest()
+    Public Sub InitializeMarksThePairedNodesAndSelectsTheFirst()
         b.Word("PROD_ID_16K") = 16000
-        b.Word("SCRATCH_D") = &H13
+        b.Word("SCRATCH_D") = &H15
         hub.initializeDUT(16000, b.BFspi)
         Assert.Equal({2000000, 80}, {b.BFspi.SclkFrequency, b.BFspi.StallCycles})
-        Assert.Equal({True, False, False, True, False, False}, Enumerable.Range(1, 6).Select(Function(n) hub.SensorsOnNetwork.IsActive(n)))
-        Assert.Equal(4, hub.sensorSelected)
-        Assert.Equal(4UI, b.Reg("X_BUF").Page)
+        Assert.Equal({False, True, False, True, False, False}, Enumerable.Range(1, 6).Select(Function(n) hub.SensorsOnNetwork.IsActive(n)))
+        Assert.Equal(2, hub.sensorSelected)
+        Assert.Equal(2UI, b.Reg("X_BUF").Page)
         Assert.Equal(8US, b.Word("GPO_CTRL"))
     End Sub
 
@@ -61,7 +61,7 @@ Public Class Adis16000Tests
         Dim shown = Bench.Dialogs(Sub() hub.SensorAdd(3))
         Assert.Equal({"Setting up sensor #3 on the  network.", "Sensor # ( 3 ) was added to the network"}, shown)
         Assert.True(hub.SensorsOnNetwork.IsActive(3))
-        Assert.Equal({1US, 3US}, {b.Word("COMMAND_16K"), b.Word("COMMAND_DATA_BUF")})
+        Assert.Equal({&H2000US, 3US}, {b.Word("COMMAND_16K"), b.Word("COMMAND_DATA_BUF")})
 
         shown = Bench.Dialogs(Sub() hub.SensorRemovePreserveID(3))
         Assert.Equal({"Sensor #3 removed from the network."}, shown)

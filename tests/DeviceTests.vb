@@ -205,7 +205,14 @@ Public Class DeviceTests
     <Fact>
     Public Sub Adis16223StopsWithStartStopAndEscape()
         Dim d = Make(16223)
+        b.Sdp.ReadyHeld = True
+        Dim wait = Task.Run(Function() d.waitForGPIO())
+        Threading.Thread.Sleep(200)
         d.CancelOp()
+        Dim ended = wait.Wait(2000)
+        d.userCancel = True
+        Assert.True(ended)
+        Assert.False(wait.Result)
         Assert.Equal(&H800US, b.Word("COMMAND"))
         d.writeEscape()
         Assert.Equal(&HE8US, b.Link.Word(&HE8))
