@@ -1,5 +1,5 @@
 ''' <summary>
-''' The register layer (jobs R1 to R10) on the device stand-in.
+''' The register layer on the device stand-in.
 ''' </summary>
 Public Class ADuCInterfaceTests
     Private ReadOnly b As New Bench

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The hub's jobs (H1 to H12) through adis16000control on the device stand-in.
+''' The hub's jobs through adis16000control on the device stand-in.
 ''' </summary>
 Public Class Adis16000Tests
     Private ReadOnly b As New Bench

@@ -1,6 +1,6 @@
 ''' <summary>
-''' The jobs D1 to D10 of adis16223control, adis16227control and adis16228control on the device
-''' stand-in. Jobs that each class does with the same words are theories over the three.
+''' The jobs of adis16223control, adis16227control and adis16228control on the device stand-in.
+''' Jobs that each class does with the same words are theories over the three.
 ''' </summary>
 Public Class DeviceTests
     Private ReadOnly b As New Bench

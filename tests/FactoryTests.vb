@@ -1,5 +1,5 @@
 ''' <summary>
-''' The factory jobs F1 to F4 of adisFactoryCommandsX (on adis16000control),
+''' The factory jobs of adisFactoryCommandsX (on adis16000control),
 ''' adisFactory16000CommandsX (on adis16227control) and adisFactory16000CommandsXx (on
 ''' adis16228control), called late-bound as the three share no interface.
 ''' </summary>
