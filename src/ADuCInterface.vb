@@ -119,7 +119,7 @@ Public Class ADuCInterface
             holder = ReadRegWord(reg)
             ' Each sample is divided before it is added, so the running sum stays near the size of
             ' one sample.
-            Average += CDbl(holder) / Averages
+            Average += holder / Averages
         Next
         Return Average
     End Function

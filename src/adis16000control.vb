@@ -437,7 +437,7 @@ Public Class adis16000control
         msk = &HF
         ' AvgCnt is the low four bits of Info2. Fmax halves for each count: &H2800 is 10240, so
         ' AvgCnt 2 gives Fmax 2560.
-        recInfo.AvgCnt = (Info2 And msk) / 2 ^ 0
+        recInfo.AvgCnt = Info2 And msk
         Dim temp As Single = &H2800
         recInfo.Fmax = temp / 2 ^ recInfo.AvgCnt
         'END: Decode Info1-------------
@@ -579,7 +579,7 @@ Public Class adis16000control
 
     Public Sub RecordControl_Read() Implements iVIBEcontrol.RecordControl_Read
         Dim mode As UInt32 = Me.DUT.ReadUnsigned(Me.Reg("REC_CTRL1"))
-        Select Case CInt(mode And &H3)
+        Select Case mode And &H3
             Case 0 'manualFFT
                 _recordMode = iVIBEcontrol.CapMode.manualFFT
             Case 1 'automaticFFT

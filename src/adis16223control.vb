@@ -355,10 +355,10 @@ Public Class adis16223control
         ' Bits 15:14 of REC_INFO1 give a sample-rate option from 0 to 3. Bits 11:10 give the range
         ' code. For example, Info1 = &H8400 gives sampleRateOpt 2 and range code 1, which is 5 g.
         ' Masking makes both divisions exact.
-        recInfo.sampleRateOpt = (Info1 And CLng(mask)) / 16384
+        recInfo.sampleRateOpt = (Info1 And mask) / 16384
         mask = &H3000
         mask = &HC00
-        rcc = (Info1 And CLng(mask)) / 1024
+        rcc = (Info1 And mask) / 1024
         decodeRcc = rcc
         ' A two-bit code is always 0 to 3, so RangeG is always set here.
         Select Case decodeRcc
@@ -377,7 +377,7 @@ Public Class adis16223control
         mask = &HF
         ' The low four bits of REC_INFO2 give AvgCnt from 0 to 15. Fmax = 10240 / 2^AvgCnt; for
         ' example, AvgCnt 3 gives 1280.
-        recInfo.AvgCnt = (Info2 And CLng(mask)) / 1
+        recInfo.AvgCnt = Info2 And mask
         Dim BwMax As Single = 10240.0
         recInfo.Fmax = BwMax / 2 ^ recInfo.AvgCnt
         mask = &H3
@@ -420,7 +420,7 @@ Public Class adis16223control
         'RecordMode Decoded
         Dim decodeRecordMode As UInt32
         decodeRecordMode = Dut.ReadUnsigned(Me.Reg("REC_CTRL1"))
-        Select Case decodeRecordMode And CType(&H3, UInt32)
+        Select Case decodeRecordMode And &H3
             Case 0
                 RecordMode = iVIBEcontrol.CapMode.manualFFT
             Case 1
@@ -650,7 +650,7 @@ Public Class adis16223control
 
         If externalFrequency <= 0 Then
             'read the current array frequency from the DUT register
-            codeExp = (Dut.ReadUnsigned(Me.Reg("SMPL_PRD")) And CType(&HFF00, UInt32)) / &H100
+            codeExp = (Dut.ReadUnsigned(Me.Reg("SMPL_PRD")) And &HFF00) / &H100
             retVal = 819.2 / (2 ^ codeExp)
         Else : retVal = externalFrequency
         End If
@@ -740,10 +740,10 @@ Public Class adis16223control
         End If
 
         ' clear all data ready bits
-        valCtrl = Dut.ReadUnsigned(Me.Reg("MSC_CTRL")) And CUInt(&HFFF8)
+        valCtrl = Dut.ReadUnsigned(Me.Reg("MSC_CTRL")) And &HFFF8
         ' set the new bits
-        If Enable = True Then valCtrl = valCtrl Or CUInt(&H4)
-        If Polarity = True Then valCtrl = valCtrl Or CUInt(&H2)
+        If Enable = True Then valCtrl = valCtrl Or &H4
+        If Polarity = True Then valCtrl = valCtrl Or &H2
         valCtrl = valCtrl Or (dio - 1)
         ' write to MCS_CTRL
         Dut.WriteUnsigned(Me.Reg("MSC_CTRL"), valCtrl)
@@ -867,7 +867,7 @@ Public Class adis16223control
         Dim temp As Integer
         Dim ii As UInt32 = 0
         For ii = 0 To 3
-            temp = word And CUInt(&HF)
+            temp = word And &HF
             If temp > 9 Then
                 Return -1
             End If

@@ -277,7 +277,7 @@ Public Class adis16227control
 
             ' The slot pointer puts the rate option in the upper byte and the slot number 1 to
             ' 6 in the low byte. For example, SROpt 2 and slot 3 give &H203.
-            SR = CInt(SROpt * 256) '**bring shifted selector out separate
+            SR = SROpt * 256 '**bring shifted selector out separate
             x = SR Or LoHi         '*or w/ reg info selecting register type
 
             ' The reads follow the pointer and command writes, so each pass reads the slot
@@ -318,7 +318,7 @@ Public Class adis16227control
         For SROpt As Integer = 0 To 3
             loHi = 1
             While (loHi <= 6)
-                SR = CInt(SROpt * 256)
+                SR = SROpt * 256
                 x = SR Or loHi
                 Dut.WriteUnsigned(Reg("ALM_PNTR"), x)
                 Dut.WriteUnsigned(Reg("ALM_F_LOW"), aLsbs(SROpt).frequencyLow(loHi))
@@ -489,7 +489,7 @@ Public Class adis16227control
         ' Setting userCancel ends any GPIO wait running on another thread.
         userCancel = True
         If RecordMode = iVIBEcontrol.CapMode.manualFFT Or RecordMode = iVIBEcontrol.CapMode.AutomaticFFT Or RecordMode = iVIBEcontrol.CapMode.manualTimeDomain Then
-            Dim Status As UInt32 = (0)
+            Dim Status As UInt32 = 0
             cyclecount = 0
             ops_complete = 0
             ' Repeats the escape write until STATUS bit 7 clears, giving up after 100 tries,
@@ -750,7 +750,7 @@ Public Class adis16227control
         If Polarity = True Then
             msc_value = msc_value Or &H2
         End If
-        msc_value = msc_value Or CInt(dio - 1)
+        msc_value = msc_value Or (dio - 1)
         Dut.WriteUnsigned(Reg("MSC_CTRL"), msc_value)
     End Sub
     Public Overridable Sub EnableExternalTrigger(ByVal enable As Boolean) Implements iVIBEcontrol.EnableExternalTrigger

@@ -489,7 +489,7 @@ Public Class adis16228control
         tmp = &HF
         ' The low four bits of REC_INFO2 are the averaging count, and Fmax halves with each step.
         ' Count 3 gives 10240 / 8 = 1280.
-        recInfo.AvgCnt = (Info2 And tmp) / 2 ^ 0
+        recInfo.AvgCnt = Info2 And tmp
         Dim Fmax As Single
         Fmax = 10240
         recInfo.Fmax = Fmax / (2 ^ recInfo.AvgCnt)

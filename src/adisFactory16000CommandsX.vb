@@ -134,7 +134,7 @@ Public Class adisFactory16000CommandsX
         Dim b() As UInt32 = Dut.ReadUnsigned(rcs)
         ' b follows the order of rcs. An upper value of 0x1234 and a lower value of 0xABCD
         ' give 0x1234ABCD.
-        Return CUInt(b(0)) << 16 Or b(1)
+        Return b(0) << 16 Or b(1)
     End Function
 
     ' 3.3.? (Enable Magnetic Sensor)
@@ -218,7 +218,7 @@ Public Class adisFactory16000CommandsX
         rcs(1) = Reg("SIGNATURE_LWR")
 
         Dim b() As UInt32 = Dut.ReadUnsigned(rcs)
-        Return CUInt(b(0)) << 16 Or b(1)
+        Return b(0) << 16 Or b(1)
     End Function
 
     Public Sub WriteSignature(ByVal signature As UInt32)
@@ -243,13 +243,13 @@ Public Class adisFactory16000CommandsX
 
         ' The last four decimal digits go to YEAR and the rest to DAY_MONTH. For example,
         ' 1234567 gives 123 and 4567.
-        Dim day = calDate \ CInt(10000)
+        Dim day = calDate \ 10000
         Dim year = calDate Mod 10000
 
         'Write ADIS Unlock Key first.
         dList.Add(keyPair)
-        dList.Add(New RegDataU32(Reg("DAY_MONTH"), CUInt(dec2bcd(day))))
-        dList.Add(New RegDataU32(Reg("YEAR"), CUInt(dec2bcd(year))))
+        dList.Add(New RegDataU32(Reg("DAY_MONTH"), dec2bcd(day)))
+        dList.Add(New RegDataU32(Reg("YEAR"), dec2bcd(year)))
 
         Dut.WriteUnsigned(dList)
     End Sub
