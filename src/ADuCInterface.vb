@@ -199,9 +199,6 @@ Public Class ADuCInterface
     ''' the write.
     ''' </summary>
     Public Sub WriteRegWord(ByVal reg As RegClass, ByVal data As Integer)
-        Dim Max As Int64 = (2 ^ reg.ReadLen) / 2
-        Dim Min As Int64 = -((2 ^ reg.ReadLen) / 2 + 1)
-
         If data >= (2 ^ reg.ReadLen) / 2 Or data < -((2 ^ reg.ReadLen) / 2) Then
             If data > 0 Then
                 data = 2 ^ reg.ReadLen / 2 - 1 'Max positive value for bit-length
@@ -229,9 +226,6 @@ Public Class ADuCInterface
     ''' word written there is AuxAddress + byteNum.
     ''' </summary>
     Private Sub Write_EmbMemAddr(reg As RegClass, Optional byteNum As UInteger = 0)
-        Dim page As UInteger = reg.Page
-        Dim value As UInteger = reg.AuxAddress + byteNum
-
         adis.WriteRegWord(reg.Page, reg.AuxAddress + byteNum)
 
     End Sub
@@ -734,7 +728,6 @@ Public Class ADuCInterface
         ' One word per register is the smallest case, so the word count bounds the result size.
         ' The array is trimmed at the end.
         Dim u32data(u16data.Count - 1) As UInt32
-        Dim tempUint32 As UInt32
 
         ' The data must hold whole passes over regList, otherwise the register-to-word mapping
         ' would drift.
@@ -778,7 +771,6 @@ Public Class ADuCInterface
         Dim u32index As Integer = 0
         Dim u16index As Integer = 0
         Dim u32data(u16data.Count - 1) As UInt32
-        Dim tempUint32 As UInt32
 
         If (u16data.Count Mod RegMapExtensions.SpiTransferCount(regList) <> 0) Then
             Throw New Exception("u16data list size is not a multiple of the reglist data transfer size.")

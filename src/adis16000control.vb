@@ -228,7 +228,6 @@ Public Class adis16000control
         End Set
     End Property
     Public Sub initializeDUT(ByVal prodNumber As Integer, ByRef Spi As AdisApi.iSensorSpi) Implements iVIBEcontrol.initializeDUT
-        Dim nextMsg As New FormMessage
         Dim id As UInt32 = Me.DUT.ReadUnsigned(Me.Reg("PROD_ID_16K"))   'Check the part number
         Dim rxd As UInt32 = 0
         Dim nodeID As Double = 0
@@ -419,7 +418,6 @@ Public Class adis16000control
         ' Bits 15:14 of Info1 give the sample-rate option (0 to 3). The mask isolates the top two
         ' bits, so dividing by 16384 gives a whole number.
         recInfo.sampleRateOpt = (Info1 And msk) / 16384
-        msk = &H3000
         msk = &HC00
         ' Bits 11:10 give the range code. Example: Info1 = &H4800 gives sampleRateOpt 1 and code
         ' 2, so RangeG = 5.
@@ -433,7 +431,6 @@ Public Class adis16000control
             Case 3  '11 = 1g
                 recInfo.RangeG = 1
         End Select
-        msk = &H1FF
         msk = &HF
         ' AvgCnt is the low four bits of Info2. Fmax halves for each count: &H2800 is 10240, so
         ' AvgCnt 2 gives Fmax 2560.
@@ -441,16 +438,9 @@ Public Class adis16000control
         Dim temp As Single = &H2800
         recInfo.Fmax = temp / 2 ^ recInfo.AvgCnt
         'END: Decode Info1-------------
-        msk = &H3
     End Sub
     Public Function AlarmsReadAll() As AlarmsClass.LsbValuesArray() Implements iVIBEcontrol.AlarmsReadAll
-        Dim alarmXValue As UInt32
-        Dim alarmYValue As UInt32
         Dim aLsbs(3) As AlarmsClass.LsbValuesArray
-        alarmXValue = 0
-        Dim AlarmPtrWord As UInt32 = 0
-        alarmYValue = 0
-        Dim SRopt As UInt32 = 0
 
         'Allocate memory for value containers---------------
         aLsbs(0) = New AlarmsClass.LsbValuesArray
@@ -515,13 +505,9 @@ Public Class adis16000control
     Public Sub AlarmsWrite(ByVal aLsbs() As AlarmsClass.LsbValuesArray) Implements iVIBEcontrol.AlarmsWrite
         Dim Spnt As UInt32
         Dim index As Integer
-        Dim alarmXValue As UInt32
-        Dim AlarmPntrVals(3) As AlarmsClass.LsbValuesArray
         Spnt = 0
         Dim AlarmPtrWord As UInt32 = 0
         index = 0
-        alarmXValue = 0
-        Dim sOpt As UInt32 = 0
         Dim sro As Integer = 0
         ' aLsbs must have elements 0 to 3, each with arrays indexed up to 6. A shorter array
         ' throws partway through, after some entries are already written.
@@ -597,7 +583,6 @@ Public Class adis16000control
         End Get
         Set(ByVal Value As iVIBEcontrol.CapMode)
 
-            Dim savedNodeID As Integer = Me.sensorSelected
             ' The cached mode and BufferWidth change before the register write, so they are
             ' already updated if the write throws.
             _recordMode = Value
@@ -773,9 +758,7 @@ Public Class adis16000control
 
     Private Sub ReadScaledBufferData(ByVal sID As Integer)
         Dim tmp(255) As Double
-        Dim frameXcount As Integer
         Dim scaleFactor As Double
-        Dim timeA As TimeSpan = Now.TimeOfDay
 
         'Select this master sensor to send capture requests to.
         '---------------------------------------------------------------
@@ -832,7 +815,6 @@ Public Class adis16000control
             Me.Sensor(Me.sensorSelected).dataX(index) = Me.Sensor(Me.sensorSelected).dataX(index) / scaleFactor
             Me.Sensor(Me.sensorSelected).dataY(index) = Me.Sensor(Me.sensorSelected).dataY(index) / scaleFactor
         Next
-        frameXcount = Me.Sensor(Me.sensorSelected).dataX.Length
         Me.Reg("X_BUF").IsTwosComp = True
         Me.Reg("Y_BUF").IsTwosComp = True
 
@@ -1075,10 +1057,8 @@ Public Class adis16000control
     End Function
     Public Function GetDataLogText(ByVal delim As String) As List(Of String) Implements iVIBEcontrol.GetDataLogText
         Dim record1 As Integer
-        Dim record2 As Integer
         Dim sTextline As New List(Of String)
         record1 = 0
-        record2 = 0
         Dim reading As UInt32
         Dim sysFcn As String
         'Request all the capture information for this  capture event
@@ -1179,9 +1159,7 @@ Public Class adis16000control
 
         Try
             nextCmd = Me.cmdCollection(cmdKey)
-            Dim nextVal As Boolean
             Dim nextReg As RegClass = Me.Reg(nextCmd.RegLabel)
-            nextVal = nextCmd.Delay > 500
             ' COMMAND_16K &H2 follows every command. If the lookup or WriteCommand throws, neither
             ' write happens and only a message is shown.
             Me.DUT.WriteCommand(nextReg, nextCmd)

@@ -232,11 +232,6 @@ Public Class adis16223control
     ''' </summary>
     Public Overridable Function AlarmsReadAll() As AlarmsClass.LsbValuesArray() Implements iVIBEcontrol.AlarmsReadAll
         Dim retVal(3) As AlarmsClass.LsbValuesArray
-        Dim Sro As UInt32 = 0
-        Dim Selector As UInt32
-        Dim frequencyLow As UInt32 = 0
-        Dim frequencyHigh As UInt32 = 0
-        Dim parm1, Parm2 As UInt32
 
         retVal(0) = New AlarmsClass.LsbValuesArray
         retVal(1) = New AlarmsClass.LsbValuesArray
@@ -300,9 +295,6 @@ Public Class adis16223control
         Dim AlmWord As UInt32 = 0
         Dim Selector As Integer = 0
         Dim Sro As UInt32 = 0
-        Dim frequencyLow As UInt32 = 0
-        Dim frequencyHigh As UInt32 = 0
-        Dim Parms(3) As AlarmsClass.LsbValuesArray
 
         ' set up array and const reg
         ' write all the default values to the const registers
@@ -356,7 +348,6 @@ Public Class adis16223control
         ' code. For example, Info1 = &H8400 gives sampleRateOpt 2 and range code 1, which is 5 g.
         ' Masking makes both divisions exact.
         recInfo.sampleRateOpt = (Info1 And mask) / 16384
-        mask = &H3000
         mask = &HC00
         rcc = (Info1 And mask) / 1024
         decodeRcc = rcc
@@ -373,14 +364,12 @@ Public Class adis16223control
         End Select
         '  Number of averages in status word 1 used n= 2^n('N' in code is the number of averages))
         '    Average count
-        mask = &H1FF
         mask = &HF
         ' The low four bits of REC_INFO2 give AvgCnt from 0 to 15. Fmax = 10240 / 2^AvgCnt; for
         ' example, AvgCnt 3 gives 1280.
         recInfo.AvgCnt = Info2 And mask
         Dim BwMax As Single = 10240.0
         recInfo.Fmax = BwMax / 2 ^ recInfo.AvgCnt
-        mask = &H3
     End Sub
 
     Private Function decodeCTRL2range(ByVal rcc As Double) As Integer
@@ -404,8 +393,6 @@ Public Class adis16223control
         ' reads from only the selected registers in the reglist.  Determines the display range, etc.
         ' uses a PAGE register if the DUT includes any
         Dim retVal(-1) As Double
-        Dim units As String
-        Dim rangeG As Integer
 
         retVal = Dut.ReadScaledValue(reglist, nSamples)
         Return retVal
@@ -547,9 +534,7 @@ Public Class adis16223control
     Public Function waitForCapture(Optional ByVal TwoLevels As Boolean = False) As Boolean Implements iVIBEcontrol.waitForCapture
         ' waits for data ready
         ' then collects data
-        Dim bufLen As Int32 = 0
         Dim retVal As Boolean = False
-        Dim Avgcnt As Integer
 
 
         ' set cfg_ready
@@ -772,9 +757,7 @@ Public Class adis16223control
         Try
             oneCmd = Me.cmdCollection(cmdKey)
             Dim cmdReg As RegMapClasses.RegClass
-            Dim replyToDelay As Boolean
             cmdReg = Me.Reg(oneCmd.RegLabel)
-            replyToDelay = (oneCmd.Delay > 500)
             Dut.WriteCommand(cmdReg, oneCmd)
         Catch ex As Exception
             Dim msg As String = vbNewLine & "writeCommand (" & cmdKey & ") was not executed."

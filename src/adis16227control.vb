@@ -164,7 +164,6 @@ Public Class adis16227control
     End Function
     Public Function waitForRealTimeData() As Boolean Implements iVIBEcontrol.waitForRealTimeData
         Dim waitForRealDataReady As Boolean = True
-        Dim cycleCount As Boolean = False
         waitForRealDataReady = waitForGPIO()
         ' The buffer pointer is reset and 116 samples are read whether or not the GPIO wait
         ' succeeded.
@@ -242,14 +241,8 @@ Public Class adis16227control
     End Function
 
     Public Overridable Function AlarmsReadAll() As AlarmsClass.LsbValuesArray() Implements iVIBEcontrol.AlarmsReadAll
-        Dim SROpt, LoHi As Integer
-        Dim x As UInt32
-        Dim SR As UInt32
-        Dim regvalue As UInt32
+        Dim SROpt As Integer
         Dim Alarmblock(3) As AlarmsClass.LsbValuesArray
-        x = 0
-        SR = 0
-        regvalue = 0
         Alarmblock(0) = New AlarmsClass.LsbValuesArray
         Alarmblock(1) = New AlarmsClass.LsbValuesArray
         Alarmblock(2) = New AlarmsClass.LsbValuesArray
@@ -307,8 +300,6 @@ Public Class adis16227control
         Dim x As UInt32 = 0
         Dim loHi As Integer
         Dim SR As UInt32 = 0
-        Dim alarmsBlock(3) As AlarmsClass.LsbValuesArray
-        Dim selectorBits As UInt32 = 0
         ' The 220 ms pause after this command comes before any slot is written. Each of the 24
         ' slots then ends with a &H1000 command and a 20 ms pause, so one call blocks for at
         ' least about 700 ms.
@@ -346,11 +337,7 @@ Public Class adis16227control
         RecInfo_Decode(info, info2)
     End Sub
     Public Sub RecInfo_Decode(Info1 As UInt32, Info2 As UInt32) Implements iVIBEcontrol.RecInfo_Decode
-        Dim mask As Double = 2 ^ 12 + 2 ^ 13
-        ' This assignment replaces the previous one, so only bits 14 and 15 are used for the
-        ' sample-rate decode.
-        mask = 2 ^ 14 + 2 ^ 15
-        Dim rcc As Single
+        Dim mask As Double = 2 ^ 14 + 2 ^ 15
         Dim fmax16227Index1, fmaxDecode As Single
         Dim range16227Index1, rangeDecode As Double
 
@@ -358,7 +345,6 @@ Public Class adis16227control
         ' give the range index. For example, Info1 = &H4800 gives option 1 (Fmax 6262) and
         ' range index 2 (20 g).
         fmax16227Index1 = (Info1 And mask) / 2 ^ 14
-        rcc = 100189
 
 
         fmaxDecode = fmax16227Index1
@@ -768,7 +754,6 @@ Public Class adis16227control
         Try
             cmd = cmdCollection(cmdKey)
             Dim reg As RegClass = Me.Reg(cmd.RegLabel)
-            Dim waitForBit As Boolean = (cmd.Delay > 500)
             Dut.WriteCommand(reg, cmd)
         Catch ex As Exception
             Dim msg As String = vbNewLine & "writeCommand (" & cmdKey & ") was not executed."

@@ -86,7 +86,6 @@ Public Class adis16228control
             ioPin = New gpioBit(gpioPort, 2)
             ioPin.configInput()
             stat = ioPin.Read
-            Dim tmpShort As Short = 1
 
         Catch ex As Exception
             MsgBox(ex.Message + vbCrLf + "16228control.vb")
@@ -100,9 +99,6 @@ Public Class adis16228control
         End Get
         Set(ByVal Value As Boolean)
             _userCancel = Value
-            If userCancel Then
-                Dim tmpDebug As Integer = 1
-            End If
         End Set
     End Property
 
@@ -353,16 +349,8 @@ Public Class adis16228control
     Overridable Function AlarmsReadAll() As AlarmsClass.LsbValuesArray() Implements iVIBEcontrol.AlarmsReadAll
 
         Dim tmp As AlarmsClass.LsbValuesArray()
-        Dim tmpData As UInt32
-        Dim ptr As UInt32
         Dim SRO As Integer
-        Dim software_offset As UInt32
-        Dim frequencyLow As UInt32
         ReDim tmp(3)
-        tmpData = 0
-        ptr = 0
-        software_offset = 0
-        frequencyLow = 0
         tmp(0) = New AlarmsClass.LsbValuesArray
         tmp(1) = New AlarmsClass.LsbValuesArray
         tmp(2) = New AlarmsClass.LsbValuesArray
@@ -416,15 +404,11 @@ Public Class adis16228control
     Overridable Sub AlarmsWrite(ByVal aLsbs() As AlarmsClass.LsbValuesArray) Implements iVIBEcontrol.AlarmsWrite
         ' write settings array to Dut
         ' operations sequence:  select Alarm register address, write new value
-        Dim tmp As AlarmsClass.LsbValuesArray()
-        Dim tmpData As UInt32
         Dim ptr As UInt32
         Dim SRO As Integer
         Dim software_offset As Integer
         Dim frequencyLow As UInt32
 
-        ReDim tmp(3)
-        tmpData = 0
         ptr = 0
         software_offset = 0
         frequencyLow = 0
@@ -471,7 +455,6 @@ Public Class adis16228control
         ' code. Masking before dividing makes the division exact. For example, &H4800 gives option
         ' 1 and range code 2, which is 10 g.
         recInfo.sampleRateOpt = (Info1 And tmp) / (2 ^ 14)
-        tmp = &H3000
         tmp = &HC00
         rangeOpt = (Info1 And tmp) / (2 ^ 10)
         Select Case rangeOpt
@@ -485,7 +468,6 @@ Public Class adis16228control
                 recInfo.RangeG = 20
         End Select
         ' decode output-averaging counts
-        tmp = &H1FF
         tmp = &HF
         ' The low four bits of REC_INFO2 are the averaging count, and Fmax halves with each step.
         ' Count 3 gives 10240 / 8 = 1280.
@@ -493,7 +475,6 @@ Public Class adis16228control
         Dim Fmax As Single
         Fmax = 10240
         recInfo.Fmax = Fmax / (2 ^ recInfo.AvgCnt)
-        tmp = 3
     End Sub
     Private Function decodeCTRL2range(ByVal rcc As Double) As Integer
         Select Case rcc
@@ -947,10 +928,8 @@ Public Class adis16228control
         Try
             tmpCmd = cmdCollection(cmdKey)
 
-            Dim PassFail As Boolean
             Dim tmpReg As RegClass = Reg(tmpCmd.RegLabel)
 
-            PassFail = tmpCmd.Delay > 500
             Dut.WriteCommand(tmpReg, tmpCmd)
         Catch ex As Exception
             Dim msg As String = vbCrLf + "writeCommand (" + cmdKey + ") was not executed."

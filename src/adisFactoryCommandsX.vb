@@ -23,7 +23,6 @@ Public Class adisFactoryCommandsX
     ''' <returns>Returns the number of differences</returns>
     ''' <remarks></remarks>
     Function CheckDefaults(Optional ByVal displayDefaultInfo As Boolean = False) As Integer
-        Dim Index As Integer
         Dim ReadValue As UInt32
         Dim msgBoxText As New StringBuilder
 
