@@ -468,11 +468,11 @@ Public Class adis16000control
     Public Function AlarmsReadSRO(ByVal SROpt As Integer) As AlarmsClass.LsbValuesArray Implements iVIBEcontrol.AlarmsReadSRO
         Dim Spnt As UInt32 = 0
         Dim index As UInt32
-        Dim alarmYValue As UInt32
+        Dim frequencyLow As UInt32
         Dim sampleBundleLsbV As AlarmsClass.LsbValuesArray
         Dim AlarmPtrWord As UInt32 = 0
         index = 0
-        alarmYValue = 0
+        frequencyLow = 0
         sampleBundleLsbV = New AlarmsClass.LsbValuesArray
         ' Only entries 1 to 6 are filled; element 0 of each array in the returned bundle is left
         ' as the constructor set it.
@@ -489,8 +489,8 @@ Public Class adis16000control
             '-------------------------------------------------------------
             Me.DUT.WriteUnsigned(Me.Reg("COMMAND_S"), &H4000)
             Thread.Sleep(10)
-            alarmYValue = DUT.ReadUnsigned(Me.Reg("ALM_F_LOW"))
-            sampleBundleLsbV.frequencyLow(index) = alarmYValue
+            frequencyLow = DUT.ReadUnsigned(Me.Reg("ALM_F_LOW"))
+            sampleBundleLsbV.frequencyLow(index) = frequencyLow
             sampleBundleLsbV.frequencyHigh(index) = DUT.ReadUnsigned(Me.Reg("ALM_F_HIGH"))
             sampleBundleLsbV.X1(index) = DUT.ReadUnsigned(Me.Reg("ALM_X_MAG1"))
             sampleBundleLsbV.X2(index) = DUT.ReadUnsigned(Me.Reg("ALM_X_MAG2"))
@@ -622,26 +622,26 @@ Public Class adis16000control
     End Property
     Public Sub CheckUpDateInterval()
         Dim countsPerFrame As Integer
-        Dim totalSecondsPerFrame As Single
+        Dim totalMsPerFrame As Single
         Dim timeBaseChoice As Integer = Me.DUT.ReadUnsigned(Me.Reg("INTERVAL_SCL")) 'Get the time base choice
-        Dim secPerCount As Single = 0
+        Dim msPerCount As Single = 0
         ' Same per-count steps as UpdateIntervalRead, but in milliseconds. INTERVAL_SCL is not
-        ' masked here. Any value above 3 leaves secPerCount at 0, so the total is 0 and falls
+        ' masked here. Any value above 3 leaves msPerCount at 0, so the total is 0 and falls
         ' under the floor below.
         Select Case timeBaseChoice
             Case 0
-                secPerCount = 0.03052
+                msPerCount = 0.03052
             Case 1
-                secPerCount = 0.488
+                msPerCount = 0.488
             Case 2
-                secPerCount = 7.8125
+                msPerCount = 7.8125
             Case 3
-                secPerCount = 1000
+                msPerCount = 1000
         End Select
         countsPerFrame = Me.DUT.ReadUnsigned(Me.Reg("UPDT_INTERVAL")) 'Get the number of counts-per-collection
-        totalSecondsPerFrame = secPerCount * countsPerFrame
+        totalMsPerFrame = msPerCount * countsPerFrame
         'Correct user interface limitations
-        If totalSecondsPerFrame < 1952 Then
+        If totalMsPerFrame < 1952 Then
             Me.DUT.WriteUnsigned(Me.Reg("INTERVAL_SCL"), 1) 'Set the chocie to 488 us per count
             Thread.Sleep(1)
             Me.DUT.WriteUnsigned(Me.Reg("UPDT_INTERVAL"), 4000)
@@ -719,18 +719,18 @@ Public Class adis16000control
         Me.DUT.WriteUnsigned(Me.Reg("COMMAND_S"), &H800)
     End Sub
     Public Function waitForCapture(Optional ByVal TwoLevels As Boolean = False) As Boolean Implements iVIBEcontrol.waitForCapture
-        Dim Cancel As Boolean = True
-        Cancel = Me.waitForGPIO()
+        Dim isReady As Boolean = True
+        isReady = Me.waitForGPIO()
 
-        If Not Cancel Then Return False
+        If Not isReady Then Return False
         ReadScaledBufferData(Me.sensorSelected)
-        Return Cancel
+        Return isReady
     End Function
     Public Function waitForNetCapture() As Boolean Implements iVIBEcontrol.waitForNetCapture
         Dim savedNodeID As Integer
-        Dim Cancel As Boolean = True
-        Cancel = Me.waitForGPIO()
-        If Cancel = False Then
+        Dim isReady As Boolean = True
+        isReady = Me.waitForGPIO()
+        If isReady = False Then
             Thread.Sleep(1)
             Return False
         End If
@@ -749,7 +749,7 @@ Public Class adis16000control
             End If
         Next
         Me.sensorSelected = savedNodeID
-        Return Cancel
+        Return isReady
     End Function
 
     Public Sub ReadBuffers() Implements iVIBEcontrol.ReadBuffers
@@ -821,8 +821,8 @@ Public Class adis16000control
 
     End Sub
     Public Function waitForRealTimeData() As Boolean Implements iVIBEcontrol.waitForRealTimeData
-        Dim Cancel As Boolean = True
-        Cancel = Me.waitForGPIO()
+        Dim isReady As Boolean = True
+        isReady = Me.waitForGPIO()
         ' Read the buffered data from the master sensor only once.
         '-------------------------------------------------------------
 
@@ -832,7 +832,7 @@ Public Class adis16000control
             Me.Sensor(Me.sensorSelected).dataY = Me.DUT.ReadScaledValue(Me.Reg("Y_BUF"), 116)
         End If
 
-        Return Cancel
+        Return isReady
 
     End Function
     Public Function waitForRealTimeDataREADYPIN() As Boolean Implements iVIBEcontrol.waitForRealTimeDataREADYPIN

@@ -807,17 +807,17 @@ Public Class adis16223control
         dataReadyBit = New gpioBit(Drdy, 2)
         dataReadyBit.configInput()
 
-        Dim Timeout As Int32 = 0
+        Dim passCount As Int32 = 0
 
         Dim loopVar As Boolean = True
         ' userCancel is cleared first so that a stale cancel cannot end the wait at once. The loop
-        ' has no upper bound: Timeout only counts passes. If the pin stays high, only another
+        ' has no upper bound: passCount only counts passes. If the pin stays high, only another
         ' thread setting userCancel, as CancelOp does, ends the loop. The function returns True
         ' only when the pin read low.
         userCancel = False
         Do
             loopVar = dataReadyBit.Read
-            Timeout += 1
+            passCount += 1
         Loop Until loopVar = False Or userCancel
 
         retVal = Not loopVar

@@ -257,37 +257,37 @@ Public Class adis16227control
 
 
     Public Function AlarmsReadSRO(ByVal SROpt As Integer) As AlarmsClass.LsbValuesArray Implements iVIBEcontrol.AlarmsReadSRO
-        Dim x As UInt32 = 0
-        Dim LoHi As UInt32
+        Dim pointer As UInt32 = 0
+        Dim slot As UInt32
         Dim SR As UInt32
         Dim regvalue As UInt32
         Dim Alarmblock As New AlarmsClass.LsbValuesArray
         SR = 0
         regvalue = 0
-        LoHi = 1
+        slot = 1
 
-        While (LoHi <= 6)
+        While (slot <= 6)
 
             ' The slot pointer puts the rate option in the upper byte and the slot number 1 to
             ' 6 in the low byte. For example, SROpt 2 and slot 3 give &H203.
             SR = SROpt * 256 '**bring shifted selector out separate
-            x = SR Or LoHi         '*or w/ reg info selecting register type
+            pointer = SR Or slot         '*or w/ reg info selecting register type
 
             ' The reads follow the pointer and command writes, so each pass reads the slot
             ' just selected. Index 0 of each array is never filled.
-            Dut.WriteUnsigned(Reg("ALM_PNTR"), x)
+            Dut.WriteUnsigned(Reg("ALM_PNTR"), pointer)
             Dut.WriteUnsigned(Reg("COMMAND"), &H4000)
 
             regvalue = Dut.ReadUnsigned(Reg("ALM_F_LOW"))
-            Alarmblock.frequencyLow(LoHi) = regvalue
-            Alarmblock.frequencyHigh(LoHi) = Dut.ReadUnsigned(Reg("ALM_F_HIGH"))
-            Alarmblock.X1(LoHi) = Dut.ReadUnsigned(Reg("ALM_X_MAG1"))
-            Alarmblock.X2(LoHi) = Dut.ReadUnsigned(Reg("ALM_X_MAG2"))
-            Alarmblock.Y1(LoHi) = Dut.ReadUnsigned(Reg("ALM_Y_MAG1"))
-            Alarmblock.Y2(LoHi) = Dut.ReadUnsigned(Reg("ALM_Y_MAG2"))
-            Alarmblock.Z1(LoHi) = Dut.ReadUnsigned(Reg("ALM_Z_MAG1"))
-            Alarmblock.Z2(LoHi) = Dut.ReadUnsigned(Reg("ALM_Z_MAG2"))
-            LoHi = LoHi + 1
+            Alarmblock.frequencyLow(slot) = regvalue
+            Alarmblock.frequencyHigh(slot) = Dut.ReadUnsigned(Reg("ALM_F_HIGH"))
+            Alarmblock.X1(slot) = Dut.ReadUnsigned(Reg("ALM_X_MAG1"))
+            Alarmblock.X2(slot) = Dut.ReadUnsigned(Reg("ALM_X_MAG2"))
+            Alarmblock.Y1(slot) = Dut.ReadUnsigned(Reg("ALM_Y_MAG1"))
+            Alarmblock.Y2(slot) = Dut.ReadUnsigned(Reg("ALM_Y_MAG2"))
+            Alarmblock.Z1(slot) = Dut.ReadUnsigned(Reg("ALM_Z_MAG1"))
+            Alarmblock.Z2(slot) = Dut.ReadUnsigned(Reg("ALM_Z_MAG2"))
+            slot = slot + 1
 
         End While
 
@@ -297,8 +297,8 @@ Public Class adis16227control
     ''' aLsbs must have entries 0 to 3, each with slots 1 to 6 filled; slot 0 is never written.
     ''' </summary>
     Public Overridable Sub AlarmsWrite(aLsbs() As AlarmsClass.LsbValuesArray) Implements iVIBEcontrol.AlarmsWrite
-        Dim x As UInt32 = 0
-        Dim loHi As Integer
+        Dim pointer As UInt32 = 0
+        Dim slot As Integer
         Dim SR As UInt32 = 0
         ' The 220 ms pause after this command comes before any slot is written. Each of the 24
         ' slots then ends with a &H1000 command and a 20 ms pause, so one call blocks for at
@@ -307,22 +307,22 @@ Public Class adis16227control
         Thread.Sleep(220)
 
         For SROpt As Integer = 0 To 3
-            loHi = 1
-            While (loHi <= 6)
+            slot = 1
+            While (slot <= 6)
                 SR = SROpt * 256
-                x = SR Or loHi
-                Dut.WriteUnsigned(Reg("ALM_PNTR"), x)
-                Dut.WriteUnsigned(Reg("ALM_F_LOW"), aLsbs(SROpt).frequencyLow(loHi))
-                Dut.WriteUnsigned(Reg("ALM_F_HIGH"), aLsbs(SROpt).frequencyHigh(loHi))
-                Dut.WriteUnsigned(Reg("ALM_X_MAG1"), aLsbs(SROpt).X1(loHi))
-                Dut.WriteUnsigned(Reg("ALM_X_MAG2"), aLsbs(SROpt).X2(loHi))
-                Dut.WriteUnsigned(Reg("ALM_Y_MAG1"), aLsbs(SROpt).Y1(loHi))
-                Dut.WriteUnsigned(Reg("ALM_Y_MAG2"), aLsbs(SROpt).Y2(loHi))
-                Dut.WriteUnsigned(Reg("ALM_Z_MAG1"), aLsbs(SROpt).Z1(loHi))
-                Dut.WriteUnsigned(Reg("ALM_Z_MAG2"), aLsbs(SROpt).Z2(loHi))
+                pointer = SR Or slot
+                Dut.WriteUnsigned(Reg("ALM_PNTR"), pointer)
+                Dut.WriteUnsigned(Reg("ALM_F_LOW"), aLsbs(SROpt).frequencyLow(slot))
+                Dut.WriteUnsigned(Reg("ALM_F_HIGH"), aLsbs(SROpt).frequencyHigh(slot))
+                Dut.WriteUnsigned(Reg("ALM_X_MAG1"), aLsbs(SROpt).X1(slot))
+                Dut.WriteUnsigned(Reg("ALM_X_MAG2"), aLsbs(SROpt).X2(slot))
+                Dut.WriteUnsigned(Reg("ALM_Y_MAG1"), aLsbs(SROpt).Y1(slot))
+                Dut.WriteUnsigned(Reg("ALM_Y_MAG2"), aLsbs(SROpt).Y2(slot))
+                Dut.WriteUnsigned(Reg("ALM_Z_MAG1"), aLsbs(SROpt).Z1(slot))
+                Dut.WriteUnsigned(Reg("ALM_Z_MAG2"), aLsbs(SROpt).Z2(slot))
                 Dut.WriteUnsigned(Reg("COMMAND"), &H1000)
                 Thread.Sleep(20)
-                loHi = loHi + 1
+                slot = slot + 1
             End While
         Next
     End Sub
@@ -549,7 +549,7 @@ Public Class adis16227control
     End Function
 
     Public Sub ReadBuffers() Implements iVIBEcontrol.ReadBuffers
-        Dim dataOverflow As Double = 1
+        Dim scaleFactor As Double = 1
         Dim readSign As Boolean = True
         If (RecordMode = iVIBEcontrol.CapMode.manualFFT Or RecordMode = iVIBEcontrol.CapMode.AutomaticFFT) Then
             readSign = False
@@ -570,25 +570,25 @@ Public Class adis16227control
         Dim rangeRead As Integer = recInfo.RangeG
         Select Case rangeRead
             Case 1
-                dataOverflow = 70
+                scaleFactor = 70
             Case 5
-                dataOverflow = 14
+                scaleFactor = 14
             Case 20
-                dataOverflow = 3.5
+                scaleFactor = 3.5
             Case 70
-                dataOverflow = 1
+                scaleFactor = 1
             Case Else
                 MsgBox("unknown Rec_Ctrl1 code")
         End Select
         If (RecordMode = iVIBEcontrol.CapMode.manualFFT Or RecordMode = iVIBEcontrol.CapMode.AutomaticFFT) Then
-            dataOverflow *= 2
+            scaleFactor *= 2
         End If
         ' Each of dataX, dataY and dataZ must hold at least BufferWidth samples, or the
         ' scaling loop indexes past its end.
         For i As Integer = 0 To BufferWidth - 1
-            Sensor(sensorSelected).dataX(i) /= dataOverflow
-            Sensor(sensorSelected).dataY(i) /= dataOverflow
-            Sensor(sensorSelected).dataZ(i) /= dataOverflow
+            Sensor(sensorSelected).dataX(i) /= scaleFactor
+            Sensor(sensorSelected).dataY(i) /= scaleFactor
+            Sensor(sensorSelected).dataZ(i) /= scaleFactor
         Next
         Reg("X_BUF").IsTwosComp = True
         Reg("Y_BUF").IsTwosComp = True

@@ -362,38 +362,38 @@ Public Class adis16228control
     End Function
     Function AlarmsReadSRO(ByVal SROpt As Integer) As AlarmsClass.LsbValuesArray Implements iVIBEcontrol.AlarmsReadSRO
         Dim ptr As UInt32 = 0
-        Dim software_offset As UInt32
+        Dim entry As UInt32
         Dim frequencyLow As UInt32
         Dim tmp As AlarmsClass.LsbValuesArray
         Dim sroOffset As UInt32 = 0
 
-        software_offset = 0
+        entry = 0
         frequencyLow = 0
         tmp = New AlarmsClass.LsbValuesArray
 
-        For software_offset = 1 To 6
+        For entry = 1 To 6
 
 
             ' The pointer carries the bank (SROpt) in the upper byte and the entry (1 to 6) in the
             ' low byte. For example, SROpt 2 and entry 3 give &H203.
             sroOffset = SROpt * 2 ^ 8
-            ptr = sroOffset Or software_offset
+            ptr = sroOffset Or entry
             Dut.WriteUnsigned(Reg("ALM_PNTR"), ptr)
             ' This command comes after the pointer write and before the register reads for that
             ' entry.
             Dut.WriteUnsigned(Reg("COMMAND"), &H4000)
             frequencyLow = Dut.ReadUnsigned(Reg("ALM_F_LOW"))
             ' Entries go to indices 1 to 6. Index 0 of each array is never filled here.
-            tmp.frequencyLow(software_offset) = frequencyLow
-            tmp.frequencyHigh(software_offset) = Dut.ReadUnsigned(Reg("ALM_F_HIGH"))
-            tmp.X1(software_offset) = Dut.ReadUnsigned(Reg("ALM_X_MAG1"))
-            tmp.X2(software_offset) = Dut.ReadUnsigned(Reg("ALM_X_MAG2"))
-            tmp.Y1(software_offset) = Dut.ReadUnsigned(Reg("ALM_Y_MAG1"))
-            tmp.Y2(software_offset) = Dut.ReadUnsigned(Reg("ALM_Y_MAG2"))
-            tmp.Z1(software_offset) = Dut.ReadUnsigned(Reg("ALM_Z_MAG1"))
-            tmp.Z2(software_offset) = Dut.ReadUnsigned(Reg("ALM_Z_MAG2"))
+            tmp.frequencyLow(entry) = frequencyLow
+            tmp.frequencyHigh(entry) = Dut.ReadUnsigned(Reg("ALM_F_HIGH"))
+            tmp.X1(entry) = Dut.ReadUnsigned(Reg("ALM_X_MAG1"))
+            tmp.X2(entry) = Dut.ReadUnsigned(Reg("ALM_X_MAG2"))
+            tmp.Y1(entry) = Dut.ReadUnsigned(Reg("ALM_Y_MAG1"))
+            tmp.Y2(entry) = Dut.ReadUnsigned(Reg("ALM_Y_MAG2"))
+            tmp.Z1(entry) = Dut.ReadUnsigned(Reg("ALM_Z_MAG1"))
+            tmp.Z2(entry) = Dut.ReadUnsigned(Reg("ALM_Z_MAG2"))
 
-        Next software_offset
+        Next entry
         Return tmp
 
     End Function
@@ -406,37 +406,36 @@ Public Class adis16228control
         ' operations sequence:  select Alarm register address, write new value
         Dim ptr As UInt32
         Dim SRO As Integer
-        Dim software_offset As Integer
-        Dim frequencyLow As UInt32
+        Dim entry As Integer
+        Dim bankOffset As UInt32
 
         ptr = 0
-        software_offset = 0
-        frequencyLow = 0
+        entry = 0
+        bankOffset = 0
         ' This command and the 220 ms wait come once, before any pointer is written. Each of the
         ' 24 entries then ends with command &H1000 and a 20 ms wait, so a full write sleeps about
         ' 700 ms.
         Dut.WriteUnsigned(Reg("COMMAND"), &H200)
         Threading.Thread.Sleep(220)
         For SRO = 0 To 3
-            For software_offset = 1 To 6
+            For entry = 1 To 6
 
-                ' frequencyLow holds the bank offset here, SRO times 256, not a frequency. The
-                ' pointer layout matches AlarmsReadSRO.
-                frequencyLow = SRO * 2 ^ 8
-                ptr = frequencyLow Or software_offset
+                ' The pointer layout matches AlarmsReadSRO: SRO times 256 in the upper byte.
+                bankOffset = SRO * 2 ^ 8
+                ptr = bankOffset Or entry
                 Dut.WriteUnsigned(Reg("ALM_PNTR"), ptr)
-                Dut.WriteUnsigned(Reg("ALM_F_LOW"), aLsbs(SRO).frequencyLow(software_offset))
-                Dut.WriteUnsigned(Reg("ALM_F_HIGH"), aLsbs(SRO).frequencyHigh(software_offset))
-                Dut.WriteUnsigned(Reg("ALM_X_MAG1"), aLsbs(SRO).X1(software_offset))
-                Dut.WriteUnsigned(Reg("ALM_X_MAG2"), aLsbs(SRO).X2(software_offset))
-                Dut.WriteUnsigned(Reg("ALM_Y_MAG1"), aLsbs(SRO).Y1(software_offset))
-                Dut.WriteUnsigned(Reg("ALM_Y_MAG2"), aLsbs(SRO).Y2(software_offset))
-                Dut.WriteUnsigned(Reg("ALM_Z_MAG1"), aLsbs(SRO).Z1(software_offset))
-                Dut.WriteUnsigned(Reg("ALM_Z_MAG2"), aLsbs(SRO).Z2(software_offset))
+                Dut.WriteUnsigned(Reg("ALM_F_LOW"), aLsbs(SRO).frequencyLow(entry))
+                Dut.WriteUnsigned(Reg("ALM_F_HIGH"), aLsbs(SRO).frequencyHigh(entry))
+                Dut.WriteUnsigned(Reg("ALM_X_MAG1"), aLsbs(SRO).X1(entry))
+                Dut.WriteUnsigned(Reg("ALM_X_MAG2"), aLsbs(SRO).X2(entry))
+                Dut.WriteUnsigned(Reg("ALM_Y_MAG1"), aLsbs(SRO).Y1(entry))
+                Dut.WriteUnsigned(Reg("ALM_Y_MAG2"), aLsbs(SRO).Y2(entry))
+                Dut.WriteUnsigned(Reg("ALM_Z_MAG1"), aLsbs(SRO).Z1(entry))
+                Dut.WriteUnsigned(Reg("ALM_Z_MAG2"), aLsbs(SRO).Z2(entry))
                 Dut.WriteUnsigned(Reg("COMMAND"), &H1000)
                 Threading.Thread.Sleep(20)
 
-            Next software_offset
+            Next entry
         Next SRO
     End Sub
     Sub RecInfo_Read() Implements iVIBEcontrol.RecInfo_Read
@@ -659,15 +658,15 @@ Public Class adis16228control
         Dim rngDiv As Double
         rngDiv = 1
 
-        Dim isTrue As Boolean = True
+        Dim twosComp As Boolean = True
         If RecordMode = iVIBEcontrol.CapMode.manualFFT Or RecordMode = iVIBEcontrol.CapMode.AutomaticFFT Then
-            isTrue = False
+            twosComp = False
         End If
         ' FFT modes read the buffers as unsigned and time modes as two's complement. The flags are
         ' set back to True at the end whatever the mode.
-        Reg("X_BUF").IsTwosComp = isTrue
-        Reg("Y_BUF").IsTwosComp = isTrue
-        Reg("Z_BUF").IsTwosComp = isTrue
+        Reg("X_BUF").IsTwosComp = twosComp
+        Reg("Y_BUF").IsTwosComp = twosComp
+        Reg("Z_BUF").IsTwosComp = twosComp
         Sensor(sensorSelected).dataX = Dut.ReadScaledValue(Reg("X_BUF"), CUInt(BufferWidth))
         Sensor(sensorSelected).dataY = Dut.ReadScaledValue(Reg("Y_BUF"), CUInt(BufferWidth))
         Sensor(sensorSelected).dataZ = Dut.ReadScaledValue(Reg("Z_BUF"), CUInt(BufferWidth))
@@ -690,7 +689,7 @@ Public Class adis16228control
 
         End Select
         '' temporary test datalogger fix
-        If Not isTrue Then
+        If Not twosComp Then
             rngDiv *= 2
         End If
         ' Each data array must hold at least BufferWidth entries. That holds when each of the
